@@ -1,0 +1,57 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace NationalInstruments.LabVIEW
+{
+    // MyClassInfo class is used to contain type's full name and flags
+    internal sealed class MyClassInfo : IComparable
+    {
+        /// <summary>
+        /// Type's full name.
+        /// </summary>
+        public string Name
+        {
+            get { return this.m_name; }
+        }
+
+        /// <summary>
+        /// Object Flags.
+        /// </summary>
+        public int Flags
+        {
+            get { return this.m_flags; }
+        }
+
+        public MyClassInfo(string name, int flag)
+        {
+            m_name = name;
+            m_flags = flag;
+        }
+        public int CompareTo(object obj)
+        { 
+            MyClassInfo m_ClassInfo = obj as MyClassInfo;
+            if (m_ClassInfo == null)
+            {
+                throw new ArgumentException();
+            }
+            return m_name.CompareTo(m_ClassInfo.m_name);
+        }
+        [return: MarshalAs(UnmanagedType.U1)]
+        public sealed override bool Equals(object obj)
+        { 
+            MyClassInfo m_classInfo = obj as MyClassInfo;
+            if (m_classInfo == null)
+            {
+                return false;
+            }
+            else
+	        {
+                return (m_name.CompareTo(m_classInfo.m_name) == 0 ? true : false);
+	        }
+        }
+        // string data member contains full name of type
+        string m_name;
+        // integer contains flags
+        int m_flags;
+    }
+}

@@ -1,0 +1,130 @@
+using System;
+using System.Collections.Generic;
+using NationalInstruments.LabVIEW;
+
+namespace NationalInstruments.LabVIEW
+{
+    public struct CallbackInfo
+    {
+        public nint ViReference;
+        public nint UserParameter;
+        public int Type;
+        public nint Cookie;
+        public int Flags;
+
+        public CallbackInfo(nint viref, nint userParam, nint cookie, int type, int flags)
+        {
+            ViReference = viref;
+            UserParameter = userParam;
+            Type = type;
+            Cookie = cookie;
+            Flags = flags;
+        }
+    }
+
+    public sealed class CallbackHandler
+    {
+        private static Type m_typeVoid = null;
+
+        public CallbackHandler() { }
+
+        static CallbackHandler()
+        {
+            m_typeVoid = typeof(void);
+        }
+
+        [return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+        static bool IsVoid(Type t)
+        {
+            if (t == null)
+                return true;
+            else
+                return m_typeVoid.Equals(t);
+        }
+
+        [return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+        static bool IsNotVoid(Type t)
+        {
+            if (t == null)
+                return false;
+            else
+                return !m_typeVoid.Equals(t);
+        }
+    }
+
+    public sealed class VeppDisposer
+    {
+        nint m_vepp;
+
+        public VeppDisposer(nint vepp)
+        {
+            m_vepp = vepp;
+        }
+
+        private unsafe void ReleaseEntryPoint()
+        {
+            Module1.ReleaseEntryPointForCallback((byte*)m_vepp);
+        }
+
+        [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
+        protected void Dispose([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool disposing)
+        {
+            if (disposing == false)
+            {
+                ReleaseEntryPoint();
+            }
+        }
+    }
+
+    public sealed class VeppRegInfo
+    {
+        public int m_refCount;
+        public VeppDisposer m_veppDisp;
+
+        public VeppRegInfo(nint vepp)
+        {
+            m_refCount = 1;
+            m_veppDisp = new VeppDisposer(vepp);
+        }
+    }
+
+    public sealed class VeppMap
+    {
+        private static Dictionary<nint, VeppRegInfo> m_veppMap = null;
+
+        static VeppMap()
+        {
+            m_veppMap = new Dictionary<nint, VeppRegInfo>();
+        }
+
+        public static VeppDisposer Add(nint vepp)
+        {
+            VeppRegInfo veppRegInfo = null; 
+            if (m_veppMap.TryGetValue(vepp, out veppRegInfo))
+            {
+                veppRegInfo.m_refCount++;
+                return veppRegInfo.m_veppDisp;
+            }
+            else
+            {
+                veppRegInfo = new VeppRegInfo(vepp);
+                VeppDisposer dispose  = veppRegInfo.m_veppDisp;
+                m_veppMap[vepp] = veppRegInfo;
+                return dispose;
+            }
+        }
+
+        public static void Remove(nint vepp)
+        {
+            VeppRegInfo veppRegInfo = null;
+            if (m_veppMap.TryGetValue(vepp, out veppRegInfo))
+            {
+                int refCount = --veppRegInfo.m_refCount;
+                if (refCount == 0)
+                {
+                    m_veppMap.Remove(vepp);
+                }
+            }
+        }
+    }
+}
