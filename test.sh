@@ -4,6 +4,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+dotnet build 001_NationalInstrumentsLabVIEW/example/LabVIEWExample.csproj
 dotnet build 002_axisClass/example/axisExample.vbproj
 dotnet build 002_axisClass/tests/axisClass.Tests.vbproj
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"

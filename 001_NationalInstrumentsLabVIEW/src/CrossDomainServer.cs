@@ -85,52 +85,52 @@ using System.Windows;
 
         #region CrossDomainServer handles to Cross Domain Client delegates
 
-        private unsafe delegate int dGetCLRVersion(		char** CLRVersion);
-        private unsafe delegate int dFreeCLRVersion(	char** CLRVersion);
+        public unsafe delegate int dGetCLRVersion(		char** CLRVersion);
+        public unsafe delegate int dFreeCLRVersion(	char** CLRVersion);
 
-        private unsafe delegate int dListAssembliesInGAC( LVAssemblyList** ppAssemblyList);
-        private unsafe delegate int dListAllLoadedAssemblies( LVAssemblyInfoForDisplayList** ppAssemList);
-        private unsafe delegate int dGetReferencedAssemblies( LVAssembly* assembly, LVAssemblyList** ppAssemblyList);
-        private unsafe delegate int dFreeAssemblyList( LVAssemblyList** ppAssemblyList);
-        private unsafe delegate int dFreeAssemblyInfoForDisplayList( LVAssemblyInfoForDisplayList** ppAssemblyList);
+        public unsafe delegate int dListAssembliesInGAC( LVAssemblyList** ppAssemblyList);
+        public unsafe delegate int dListAllLoadedAssemblies( LVAssemblyInfoForDisplayList** ppAssemList);
+        public unsafe delegate int dGetReferencedAssemblies( LVAssembly* assembly, LVAssemblyList** ppAssemblyList);
+        public unsafe delegate int dFreeAssemblyList( LVAssemblyList** ppAssemblyList);
+        public unsafe delegate int dFreeAssemblyInfoForDisplayList( LVAssemblyInfoForDisplayList** ppAssemblyList);
 
 
-        private unsafe delegate int dDiscoverAssembly(  LVAssembly* lvAssemblyIn, LVAssembly* lvAssemblyOut,  int* pIsDifferentAssembly);
-        private unsafe delegate int dFreeAssembly(   LVAssembly* pAssembly);
-        private unsafe delegate int dLookupAssemblyName(			char* absolutePath,  char** pBstr,  LStr ***errStrOut);
+        public unsafe delegate int dDiscoverAssembly(  LVAssembly* lvAssemblyIn, LVAssembly* lvAssemblyOut,  int* pIsDifferentAssembly);
+        public unsafe delegate int dFreeAssembly(   LVAssembly* pAssembly);
+        public unsafe delegate int dLookupAssemblyName(			char* absolutePath,  char** pBstr,  LStr ***errStrOut);
 
-        private unsafe delegate int dListClassesInAssembly(   LVAssemblyInfo* pAsmInfo, int flags);
-        private unsafe delegate int dFreeNamespaceArray(   LVNamespaceInfo** ppNameSpaceArray, int numElems);
-        private unsafe delegate int dGetClassInfo(   LVAssembly* pAsmInfo,  char* typeName,  LVClassInfo* pClassInfo);
-        private unsafe delegate int dFreeLVClassInfo(   LVClassInfo* pClassInfo);
-        private unsafe delegate int dListMethodsInClass(  LVAssembly* lvAssembly,  char* typeName,  LVMethList** ppMethodList, int bLoadMeths);
-        private unsafe delegate int dFreeLVMethList(			LVMethList* pMethodList);
-        private unsafe delegate int dListPropsInClass(   LVAssembly* lvAssembly,  char* typeName,  LVPropList** ppPropList);
-        private unsafe delegate int dFreeLVPropList(		LVPropList* pPropList);
-        private unsafe delegate int dListEventsInClass(   LVAssembly* lvAssembly,  char* typeName,  LVEventList** ppEventList);
-        private unsafe delegate int dFreeLVEventList(		LVEventList* pEventList);
-        private unsafe delegate int dClassInheritsFrom(			LVAssembly* childAssembly,  char* childTypeName,  LVAssembly* parentAssembly,  char* parentTypeName,  int* retval);
-        private unsafe delegate int dGetIconForType(			LVAssembly* lvAssembly,  char* typeName,  HICON__** phIcon,  LStr ***errStrOut);
-        private unsafe delegate int dGetRuntimeLicenseKey(  LVAssembly* lvAssembly,  char* typeName,  char** pbstrLicenseKey, LStr ***errStrOut);
-        private unsafe delegate int dSetRuntimeLicenseKey(  LVAssembly* lvAssembly,  char* typeName,	 char* bstrLicenseKey,  LStr ***errStrOut);
-        private unsafe delegate int dCreateInstanceInDomain(  int isDesigntime,  LVAssembly* lvAssembly,  char* typeName,  int numParams,  int* paramFlagArray, int* paramDataArray, int* pInstance, int licenseContext, LStr ***errStrOut);
-        private unsafe delegate int dCreateInstanceInDomainNew(  int isDesigntime,  int numParams,  int* paramFlagArray, int* classInstance, int licenseContext,  byte** LVData,  char** wcharArr,  IlvTypeDescriptor** tdrArr,  LStr ***errStrOut);
-        private unsafe delegate int dInvokeMethod(  int invokeType,  int objectId,  char* methodName,  int numParams,  int* paramFlagArray,  byte** LVData,  int nProps,  char** propArr,  int* isField,  char** wcharArr,  IlvTypeDescriptor** tdrArr,  LStr ***errStrOut);
-        private unsafe delegate int dPropNodeSetGet(  int objectId,  int invokeType,  byte** LVData,  int* isRead,  int* isFieldArr, int numProplists,  int* listCount,  char** wcharArr,  IlvTypeDescriptor** tdrArr,  LStr ***errStrOut);
-        private unsafe delegate int dRegisterEvent(  int bReg,  			LVAssembly* lvAssembly,  			char* typeName,  int objectId,  uint eType,  uint eFlags,  char* szEventName, void* vepp, void* cookie, void* userParam,  LStr ***errStrOut);
-        private unsafe delegate int dGetTypeInfoForObject(  int objectId,  LVTypeInfo* pTypeInfo, LStr ***errStrOut);
-        private unsafe delegate int dFreeLVTypeInfo(			LVTypeInfo* pTypeInfo);
-        private unsafe delegate int dGetIUnknownForObject(  int objectId,  IUnknown** ppIUnknown, LStr ***errStrOut);
-        private unsafe delegate int dGetObjectForIUnknown(   IUnknown* pIUnknown,  int* pObjectId, LStr ***errStrOut);
-        private unsafe delegate int dConvertToDNType(  void* pLvData,   IlvTypeDescriptor* td,  LVAssembly* lvAssembly,  char* typeName,  int* pDNData, LStr ***errStrOut);
-        private unsafe delegate int dConvertToLVType(  int* pDNDataObject,   void* pLvData,  IlvTypeDescriptor* td,  int bFreeData, LStr ***errStrOut);
-        private unsafe delegate int dIsDownCastOK(  int objectId,  LVAssembly* lvAssembly, char* typeName, int* isOK, LStr ***errStrOut);
-        private unsafe delegate int dCloseInstance( int instance, int removeObjFromSyncInvokeTable);
-        private unsafe delegate int dCreateLicenseContext( int *licenseContext, int usageMode, LStr ***errStrOut);
-        private unsafe delegate int dDestroyLicenseContext( int licenseContext, LStr ***errStrOut);
-        private unsafe delegate int dGetSavedLicenseKey( int licenseContext, LVAssembly* lvAssembly, char* typeName, char** bstrLicenseKey, LStr ***errStrOut);
-        private unsafe delegate int dSetSavedLicenseKey( int licenseContext,  LVAssembly* lvAssembly, char* typeName, char* bstrLicenseKey, LStr ***errStrOut);
-        private unsafe delegate int dSetAssemblyResolvePaths( LVAssembly** lvAssemblyArray, uint size);
+        public unsafe delegate int dListClassesInAssembly(   LVAssemblyInfo* pAsmInfo, int flags);
+        public unsafe delegate int dFreeNamespaceArray(   LVNamespaceInfo** ppNameSpaceArray, int numElems);
+        public unsafe delegate int dGetClassInfo(   LVAssembly* pAsmInfo,  char* typeName,  LVClassInfo* pClassInfo);
+        public unsafe delegate int dFreeLVClassInfo(   LVClassInfo* pClassInfo);
+        public unsafe delegate int dListMethodsInClass(  LVAssembly* lvAssembly,  char* typeName,  LVMethList** ppMethodList, int bLoadMeths);
+        public unsafe delegate int dFreeLVMethList(			LVMethList* pMethodList);
+        public unsafe delegate int dListPropsInClass(   LVAssembly* lvAssembly,  char* typeName,  LVPropList** ppPropList);
+        public unsafe delegate int dFreeLVPropList(		LVPropList* pPropList);
+        public unsafe delegate int dListEventsInClass(   LVAssembly* lvAssembly,  char* typeName,  LVEventList** ppEventList);
+        public unsafe delegate int dFreeLVEventList(		LVEventList* pEventList);
+        public unsafe delegate int dClassInheritsFrom(			LVAssembly* childAssembly,  char* childTypeName,  LVAssembly* parentAssembly,  char* parentTypeName,  int* retval);
+        public unsafe delegate int dGetIconForType(			LVAssembly* lvAssembly,  char* typeName,  HICON__** phIcon,  LStr ***errStrOut);
+        public unsafe delegate int dGetRuntimeLicenseKey(  LVAssembly* lvAssembly,  char* typeName,  char** pbstrLicenseKey, LStr ***errStrOut);
+        public unsafe delegate int dSetRuntimeLicenseKey(  LVAssembly* lvAssembly,  char* typeName,	 char* bstrLicenseKey,  LStr ***errStrOut);
+        public unsafe delegate int dCreateInstanceInDomain(  int isDesigntime,  LVAssembly* lvAssembly,  char* typeName,  int numParams,  int* paramFlagArray, int* paramDataArray, int* pInstance, int licenseContext, LStr ***errStrOut);
+        public unsafe delegate int dCreateInstanceInDomainNew(  int isDesigntime,  int numParams,  int* paramFlagArray, int* classInstance, int licenseContext,  byte** LVData,  char** wcharArr,  IlvTypeDescriptor** tdrArr,  LStr ***errStrOut);
+        public unsafe delegate int dInvokeMethod(  int invokeType,  int objectId,  char* methodName,  int numParams,  int* paramFlagArray,  byte** LVData,  int nProps,  char** propArr,  int* isField,  char** wcharArr,  IlvTypeDescriptor** tdrArr,  LStr ***errStrOut);
+        public unsafe delegate int dPropNodeSetGet(  int objectId,  int invokeType,  byte** LVData,  int* isRead,  int* isFieldArr, int numProplists,  int* listCount,  char** wcharArr,  IlvTypeDescriptor** tdrArr,  LStr ***errStrOut);
+        public unsafe delegate int dRegisterEvent(  int bReg,  			LVAssembly* lvAssembly,  			char* typeName,  int objectId,  uint eType,  uint eFlags,  char* szEventName, void* vepp, void* cookie, void* userParam,  LStr ***errStrOut);
+        public unsafe delegate int dGetTypeInfoForObject(  int objectId,  LVTypeInfo* pTypeInfo, LStr ***errStrOut);
+        public unsafe delegate int dFreeLVTypeInfo(			LVTypeInfo* pTypeInfo);
+        public unsafe delegate int dGetIUnknownForObject(  int objectId,  IUnknown** ppIUnknown, LStr ***errStrOut);
+        public unsafe delegate int dGetObjectForIUnknown(   IUnknown* pIUnknown,  int* pObjectId, LStr ***errStrOut);
+        public unsafe delegate int dConvertToDNType(  void* pLvData,   IlvTypeDescriptor* td,  LVAssembly* lvAssembly,  char* typeName,  int* pDNData, LStr ***errStrOut);
+        public unsafe delegate int dConvertToLVType(  int* pDNDataObject,   void* pLvData,  IlvTypeDescriptor* td,  int bFreeData, LStr ***errStrOut);
+        public unsafe delegate int dIsDownCastOK(  int objectId,  LVAssembly* lvAssembly, char* typeName, int* isOK, LStr ***errStrOut);
+        public unsafe delegate int dCloseInstance( int instance, int removeObjFromSyncInvokeTable);
+        public unsafe delegate int dCreateLicenseContext( int *licenseContext, int usageMode, LStr ***errStrOut);
+        public unsafe delegate int dDestroyLicenseContext( int licenseContext, LStr ***errStrOut);
+        public unsafe delegate int dGetSavedLicenseKey( int licenseContext, LVAssembly* lvAssembly, char* typeName, char** bstrLicenseKey, LStr ***errStrOut);
+        public unsafe delegate int dSetSavedLicenseKey( int licenseContext,  LVAssembly* lvAssembly, char* typeName, char* bstrLicenseKey, LStr ***errStrOut);
+        public unsafe delegate int dSetAssemblyResolvePaths( LVAssembly** lvAssemblyArray, uint size);
         #endregion
 
         //
@@ -684,8 +684,8 @@ using System.Windows;
                 throw new DNError((int)DNError.kDNBadArgErr);
             }
             Assembly assem;
-            string name = new string((char*)assembly->idName);
-            string path = new string((char*)assembly->idPath);
+            string name = new string((char*)assembly->pAssemblyName);
+            string path = new string((char*)assembly->pAssemblyPath);
             if (!LookUpAssembly(name))
             {
                 assem = DNObjUtils.LoadAnAssembly(name, path);
@@ -704,7 +704,7 @@ using System.Windows;
             {
 				msg = new StringBuilder();
 				msg.Append( "loading the assembly from path ");
-				msg.Append( new string((char*)assembly->idPath));
+				msg.Append( new string((char*)assembly->pAssemblyPath));
                 throw new DNError((int)DNError.kDNFileNotFoundErr,  msg.ToString());
             }
             return assem;
@@ -754,7 +754,7 @@ using System.Windows;
             Type typ;
             String key;
             Assembly assem = GetAssembly(assembly);
-            key = new string((char*)assembly->idName) + typeName;
+            key = new string((char*)assembly->pAssemblyName) + typeName;
 
             if (!LookUpType(key))
             {
@@ -788,7 +788,7 @@ using System.Windows;
         // Free the memory used to store CLR Version		
         private unsafe int DNFreeCLRVersion(char** CLRVersion)
         {
-            DNObjUtils.FreeUnicodeString((IntPtr)(*CLRVersion));
+            DNObjUtils.FreeUnicodeString(*CLRVersion);
             *CLRVersion = null;
             return DNError.kNoError;
         }
@@ -965,7 +965,7 @@ using System.Windows;
                     token = emptyString;
 
                     string versionString = Convert.ToString(0);
-                    DNObjUtils.ParseAssemblyName((String)new string((char*)lvAssemblyIn->idName), ref versionString, ref shortName, ref culture, ref token);
+                    DNObjUtils.ParseAssemblyName((String)new string((char*)lvAssemblyIn->pAssemblyName), ref versionString, ref shortName, ref culture, ref token);
 
                     if (shortName == null)
                     {
@@ -994,15 +994,15 @@ using System.Windows;
                         else if (*pIsDifferentAssembly == DNObjUtils.kFalse)
                         {
                             // We need to compare the full path versus the assembly
-                            if ((char*)lvAssemblyIn->idPath != null && asm.GlobalAssemblyCache)
+                            if ((char*)lvAssemblyIn->pAssemblyPath != null && asm.GlobalAssemblyCache)
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
-                            else if ((char*)lvAssemblyIn->idPath == null && !asm.GlobalAssemblyCache)
+                            else if ((char*)lvAssemblyIn->pAssemblyPath == null && !asm.GlobalAssemblyCache)
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
-                            else if (((char*)lvAssemblyIn->idPath != null) && string.Compare(new string( (char*)lvAssemblyIn->idPath), DNObjUtils.GetAssemblyPath(asm), true ) != 0)
+                            else if (((char*)lvAssemblyIn->pAssemblyPath != null) && string.Compare(new string( (char*)lvAssemblyIn->pAssemblyPath), DNObjUtils.GetAssemblyPath(asm), true ) != 0)
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
@@ -1178,7 +1178,7 @@ using System.Windows;
 			{
 				if (opStatus != DNError.kNoError)
 				{
-					uint uPMethodList = (uint)(*ppMethodList);
+					nint uPMethodList = (nint)(*ppMethodList);
 					if (uPMethodList != 0)
 					{
 						this.DNFreeLVMethList((LVMethList*)uPMethodList);
@@ -1230,7 +1230,7 @@ using System.Windows;
 			{
 				if (opStatus != DNError.kNoError)
 				{
-					uint uPMethodList = (uint)(*ppPropList);
+					nint uPMethodList = (nint)(*ppPropList);
 					if (uPMethodList != 0)
 					{
 						this.DNFreeLVPropList((LVPropList*)uPMethodList);
@@ -1282,7 +1282,7 @@ using System.Windows;
 			{
 				if (opStatus != DNError.kNoError)
 				{
-					uint uPEventList = (uint)(*ppEventList);
+					nint uPEventList = (nint)(*ppEventList);
 					if (uPEventList != 0)
 					{
 						this.DNFreeLVEventList((LVEventList*)uPEventList);
@@ -1685,7 +1685,7 @@ using System.Windows;
                 err = DNError.DNErrorFromException(e);
                 if (err != null)
                 {
-                    err.Message = "(Arg :" + (ctr + 1) +") "+ err.Message;
+                    err.PrefixMessage("(Arg :" + (ctr + 1) +") ");
                     opStatus = DNError.ExtractErrorMsg(err, errStrOut);
                 }
                 else

@@ -218,50 +218,50 @@ namespace NationalInstruments.LabVIEW
 			// instead.
 			if (null != pTypeInfo)
 			{
-				uint h;
-				h = (uint)pTypeInfo->fullyQualifiedName;
+				nint h;
+				h = (nint)pTypeInfo->fullyQualifiedName;
 				if (h != 0)
 				{
 					Marshal.FreeCoTaskMem((System.IntPtr)h);
 					pTypeInfo->fullyQualifiedName = (sbyte *)0;
 				}
 				
-				h = (uint)pTypeInfo->shortAsmName;
+				h = (nint)pTypeInfo->shortAsmName;
 				if (h != 0)
 				{
 					Marshal.FreeCoTaskMem((System.IntPtr)h);
 					pTypeInfo->shortAsmName = (sbyte *)0;
 				}
 
-				h = (uint)pTypeInfo->version;
+				h = (nint)pTypeInfo->version;
 				if (h != 0)
 				{
 					Marshal.FreeCoTaskMem((System.IntPtr)h);
 					pTypeInfo->version = (sbyte *)0;
 				}
 
-				h = (uint)pTypeInfo->publicKeyToken;
+				h = (nint)pTypeInfo->publicKeyToken;
 				if (h != 0)
 				{
 					Marshal.FreeCoTaskMem((System.IntPtr)h);
 					pTypeInfo->publicKeyToken = (sbyte *)0;
 				}
 
-				h = (uint)pTypeInfo->culture;
+				h = (nint)pTypeInfo->culture;
 				if (h != 0)                                  
 				{
 					Marshal.FreeCoTaskMem((System.IntPtr)h);
 					pTypeInfo->culture = (sbyte *)0;
 				}
 
-				h = (uint)pTypeInfo->fileLocation;
+				h = (nint)pTypeInfo->fileLocation;
 				if (h != 0)
 				{
 					Marshal.FreeCoTaskMem((System.IntPtr)h);
 					pTypeInfo->fileLocation = (sbyte *)0;
 				}
 
-				h = (uint)pTypeInfo->enums;
+				h = (nint)pTypeInfo->enums;
 				if (h != 0)
 				{
 					FreeLVEnumInfo(h);

@@ -50,7 +50,7 @@ namespace NationalInstruments.LabVIEW
                 try
                 {
                     pAssembly->pAssemblyName = DNObjUtils.ToUnicodeString(assemblyName.FullName);
-                    pAssembly->pAssemblyPath = 0;
+                    pAssembly->pAssemblyPath = null;
                 }
                 catch (Exception)
                 {
@@ -70,16 +70,16 @@ namespace NationalInstruments.LabVIEW
         {
             if (pAssembly != null)
             {
-                if (pAssembly->pAssemblyName != 0)
+                if (pAssembly->pAssemblyName != null)
                 {
                     DNObjUtils.FreeUnicodeString(pAssembly->pAssemblyName);
-                    pAssembly->pAssemblyName = 0;
+                    pAssembly->pAssemblyName = null;
                 }
 
-                if (pAssembly->pAssemblyPath != 0)
+                if (pAssembly->pAssemblyPath != null)
                 {
                     DNObjUtils.FreeUnicodeString(pAssembly->pAssemblyPath);
-                    pAssembly->pAssemblyPath = 0;
+                    pAssembly->pAssemblyPath = null;
                 }
             }
         }
@@ -139,28 +139,40 @@ namespace NationalInstruments.LabVIEW
         {
             if (pAssemblyInfo != null)
             {
-                if (pAssemblyInfo->pAssemblyName != 0)
+                if (pAssemblyInfo->pAssemblyName != null)
                 {
                     DNObjUtils.FreeUnicodeString(pAssemblyInfo->pAssemblyName);
-                    pAssemblyInfo->pAssemblyName = 0;
+                    pAssemblyInfo->pAssemblyName = null;
                 }
 
-                if (pAssemblyInfo->pAssemblyCodeBase != 0)
+                if (pAssemblyInfo->pAssemblyCodeBase != null)
                 {
                     DNObjUtils.FreeUnicodeString(pAssemblyInfo->pAssemblyCodeBase);
-                    pAssemblyInfo->pAssemblyCodeBase= 0;
+                    pAssemblyInfo->pAssemblyCodeBase= null;
                 }
 
-                if (pAssemblyInfo->pAssemblyPath != 0)
+                if (pAssemblyInfo->pAssemblyPath != null)
                 {
                     DNObjUtils.FreeUnicodeString(pAssemblyInfo->pAssemblyPath);
-                    pAssemblyInfo->pAssemblyPath = 0;
+                    pAssemblyInfo->pAssemblyPath = null;
                 }
 
-                if (pAssemblyInfo->pAssemblyVersion != 0)
+                if (pAssemblyInfo->pAssemblyVersion != null)
                 {
                     DNObjUtils.FreeUnicodeString(pAssemblyInfo->pAssemblyVersion);
-                    pAssemblyInfo->pAssemblyVersion = 0;
+                    pAssemblyInfo->pAssemblyVersion = null;
+                }
+
+                if (pAssemblyInfo->pAssemblyPublicKey != null)
+                {
+                    DNObjUtils.FreeUnicodeString(pAssemblyInfo->pAssemblyPublicKey);
+                    pAssemblyInfo->pAssemblyPublicKey = null;
+                }
+
+                if (pAssemblyInfo->pAssemblyCultureInfo != null)
+                {
+                    DNObjUtils.FreeUnicodeString(pAssemblyInfo->pAssemblyCultureInfo);
+                    pAssemblyInfo->pAssemblyCultureInfo = null;
                 }
             }
         }
@@ -294,12 +306,12 @@ namespace NationalInstruments.LabVIEW
             pMethList->iMethLStIndex = 0;   // LVMethodListIndex
             if (!bLoadMeths && type.IsValueType)
             {
-                pMethList->pMepList = DNObjUtils.Malloc((uint)(num_methods * 4 + 4));
+                pMethList->pMepList = DNObjUtils.Malloc((uint)((num_methods + 1) * sizeof(LVMethod*)));
                 AddMethod(pMethList, type.Name, type, null, 0);
             }
             else
             {
-                pMethList->pMepList = DNObjUtils.Malloc((uint)(num_methods * 4));
+                pMethList->pMepList = DNObjUtils.Malloc((uint)(num_methods * sizeof(LVMethod*)));
             }
 
             for (i = 0; i < num_methods; ++i)
@@ -353,7 +365,7 @@ namespace NationalInstruments.LabVIEW
         // typedef struct
         // {
         //     Int32              iMethLStIndex;
-        //     Int32              pMepList;
+        //     LVMethod**         pMepList;
         // } LVMethList;
         public static unsafe void ListMethodsInClass(
             Type type,
@@ -366,7 +378,7 @@ namespace NationalInstruments.LabVIEW
                 throw new ArgumentNullException("type");
             }
 
-            LVMethList *pMethList = (LVMethList*)DNObjUtils.Calloc(8);
+            LVMethList *pMethList = (LVMethList*)DNObjUtils.Calloc((uint)sizeof(LVMethList));
             *ppMethList = pMethList;
             GetMethodsOrConstrsInClass(type, pMethList, bLoadMeths);
         }
@@ -380,7 +392,7 @@ namespace NationalInstruments.LabVIEW
                 throw new ArgumentNullException("type");
             }
 
-            LVPropList *pPropList = (LVPropList*)DNObjUtils.Calloc(8);
+            LVPropList *pPropList = (LVPropList*)DNObjUtils.Calloc((uint)sizeof(LVPropList));
             *ppPropList = pPropList;
             GetPropertiesInClass(type, pPropList);
         }
@@ -394,7 +406,7 @@ namespace NationalInstruments.LabVIEW
                 throw new ArgumentNullException("type");
             }
 
-            LVEventList *pEventList = (LVEventList*)DNObjUtils.Calloc(8);
+            LVEventList *pEventList = (LVEventList*)DNObjUtils.Calloc((uint)sizeof(LVEventList));
             *ppEventList = pEventList;
             GetEventsInClass(type, pEventList);
         }
@@ -437,7 +449,7 @@ namespace NationalInstruments.LabVIEW
 
         private static unsafe LVParamInfo* GetParameterInfo(string parameterName, Type parameterType, int parameterFlags)
         {
-            LVParamInfo *pParam = (LVParamInfo*)DNObjUtils.Calloc(44);
+            LVParamInfo *pParam = (LVParamInfo*)DNObjUtils.Calloc((uint)sizeof(LVParamInfo));
             pParam->pParamName = DNObjUtils.ToUnicodeString(parameterName);
             pParam->iParamFlags = parameterFlags;
             DNObjUtils.FillTypeInfo(parameterType, &pParam->paramTypeInfo);
@@ -493,7 +505,7 @@ namespace NationalInstruments.LabVIEW
                 paramFlags |= s_kParamFlagOptional;
             }
 
-            LVParamInfo *pParam = (LVParamInfo*)DNObjUtils.Calloc(44);
+            LVParamInfo *pParam = (LVParamInfo*)DNObjUtils.Calloc((uint)sizeof(LVParamInfo));
             pParam->pParamName = DNObjUtils.ToUnicodeString(paramName);
             pParam->iParamFlags = paramFlags;
             DNObjUtils.FillTypeInfo(paramType, &pParam->paramTypeInfo);

@@ -225,7 +225,7 @@ namespace NationalInstruments.LabVIEW
 	/// message.
 	/// </summary>
 	[Serializable()]
-	public sealed class DNError : System.ApplicationException
+	public sealed partial class DNError : System.ApplicationException
 	{
 		/// <summary>
 		/// Deserialization constructor. It reads back the three keys that GetObjectData writes, so
@@ -737,12 +737,12 @@ namespace NationalInstruments.LabVIEW
 		
 		/// <summary>
 		/// Reads a pointer to 8-bit characters from the record's first slot and the character count
-		/// from the int at byte offset 4, then builds the string with the default ANSI code page.
+		/// from the int that follows it, then builds the string with the default ANSI code page.
 		/// The text need not be null-terminated, because the count bounds it.
 		/// </summary>
 		public static unsafe string FromSubStringCode(SubStringRec *data)
 		{
-			return new string(*(sbyte **)data, 0, *((int *)data + 1));
+			return new string(data->pStr, 0, data->len);
 		}
 
 		/// <summary>

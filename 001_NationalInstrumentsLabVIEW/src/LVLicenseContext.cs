@@ -50,10 +50,6 @@ namespace NationalInstruments.LabVIEW
             {
                 return m_usageMode;
             }
-            set
-            {
-                m_usageMode = value;
-            }
 
         }
     }

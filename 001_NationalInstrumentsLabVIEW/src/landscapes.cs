@@ -1,5 +1,8 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
+using System.Linq.Expressions;
+using System.Reflection;
 using NationalInstruments.LabVIEW;
 
 namespace NationalInstruments.LabVIEW
@@ -22,11 +25,47 @@ namespace NationalInstruments.LabVIEW
         }
     }
 
+    // The host's entry point for events: the CallbackInfo, the number of arguments and their ObjectIds.
+    public unsafe delegate void VeppCallback(CallbackInfo* info, int numArgs, int* objectIds);
+
     public sealed class CallbackHandler
     {
         private static Type m_typeVoid = null;
+        private CallbackInfo m_info;
+        private Delegate m_handler;
 
         public CallbackHandler() { }
+
+        // Builds a delegate of the event's own handler type that calls the host's entry point.
+        public CallbackHandler(CallbackInfo info, Type handlerType)
+        {
+            m_info = info;
+            MethodInfo invoke = handlerType.GetMethod("Invoke");
+            ParameterExpression[] parameters = invoke.GetParameters().Select(p => Expression.Parameter(p.ParameterType, p.Name)).ToArray();
+            Expression body = Expression.Call(Expression.Constant(this), typeof(CallbackHandler).GetMethod("Fire", BindingFlags.NonPublic | BindingFlags.Instance),
+                Expression.NewArrayInit(typeof(object), parameters.Select(p => (Expression)Expression.Convert(p, typeof(object)))));
+            if (IsNotVoid(invoke.ReturnType))
+            {
+                body = Expression.Block(body, Expression.Default(invoke.ReturnType));
+            }
+            m_handler = Expression.Lambda(handlerType, body, parameters).Compile();
+        }
+
+        public Delegate Handler
+        {
+            get { return m_handler; }
+        }
+
+        private unsafe void Fire(object[] args)
+        {
+            int[] objectIds = args.Select(a => new ObjectId(a).ToNative()).ToArray();
+            CallbackInfo info = m_info;
+            VeppCallback callback = (VeppCallback)System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer((IntPtr)m_info.ViReference, typeof(VeppCallback));
+            fixed (int* pObjectIds = objectIds)
+            {
+                callback(&info, objectIds.Length, pObjectIds);
+            }
+        }
 
         static CallbackHandler()
         {
@@ -59,6 +98,11 @@ namespace NationalInstruments.LabVIEW
         public VeppDisposer(nint vepp)
         {
             m_vepp = vepp;
+        }
+
+        ~VeppDisposer()
+        {
+            Dispose(false);
         }
 
         private unsafe void ReleaseEntryPoint()
