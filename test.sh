@@ -7,11 +7,14 @@ export MONO_IOMAP=all
 dotnet build 001_NationalInstrumentsLabVIEW/example/LabVIEWExample.csproj
 dotnet build 002_axisClass/example/axisExample.vbproj
 dotnet build 002_axisClass/tests/axisClass.Tests.vbproj
+dotnet build 001_NationalInstrumentsLabVIEW/tests/LabVIEW.Tests.csproj
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 passed=0; failed=0
-for tests in 002_axisClass/tests/bin/Debug/net48/axisClass.Tests.dll; do
+# -noappdomain: the LabVIEW tests call entry points through native pointers, which Mono
+# refuses across domains
+for tests in 001_NationalInstrumentsLabVIEW/tests/bin/Debug/net48/LabVIEW.Tests.dll 002_axisClass/tests/bin/Debug/net48/axisClass.Tests.dll; do
   status=0
-  unshare -n xvfb-run -a mono "$runner" "$tests" | tee /tmp/xunit-$$.log || status=$?
+  unshare -n xvfb-run -a mono "$runner" "$tests" -noappdomain | tee /tmp/xunit-$$.log || status=$?
   summary=$(grep -E 'Total: [0-9]+' /tmp/xunit-$$.log | tail -1)
   total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")
   bad=$(( $(sed -E 's/.*Errors: ([0-9]+).*/\1/' <<<"$summary") + $(sed -E 's/.*Failed: ([0-9]+).*/\1/' <<<"$summary") ))
