@@ -14,7 +14,8 @@ passed=0; failed=0
 # refuses across domains
 for tests in 001_NationalInstrumentsLabVIEW/tests/bin/Debug/net48/LabVIEW.Tests.dll 002_axisClass/tests/bin/Debug/net48/axisClass.Tests.dll; do
   status=0
-  unshare -n xvfb-run -a mono "$runner" "$tests" -noappdomain | tee /tmp/xunit-$$.log || status=$?
+  # loopback is brought up: Mono's Windows Forms wakes its X11 loop through a loopback socket
+  unshare -n sh -c 'ip link set lo up && xvfb-run -a mono "$0" "$1" -noappdomain' "$runner" "$tests" | tee /tmp/xunit-$$.log || status=$?
   summary=$(grep -E 'Total: [0-9]+' /tmp/xunit-$$.log | tail -1)
   total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")
   bad=$(( $(sed -E 's/.*Errors: ([0-9]+).*/\1/' <<<"$summary") + $(sed -E 's/.*Failed: ([0-9]+).*/\1/' <<<"$summary") ))

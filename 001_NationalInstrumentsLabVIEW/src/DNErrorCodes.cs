@@ -10,7 +10,7 @@ using System.Text;
 
 namespace NationalInstruments.LabVIEW
 {
-    internal enum LabVIEWErrorCode
+    public enum LabVIEWErrorCode
     {
         InternalError = 1174,
         PropertyToInvokeNotFound = 1175,

@@ -45,6 +45,12 @@ namespace LabVIEWTests.Samples
         public class Inner { }
     }
 
+    // A form whose property tells which thread reads it.
+    public class ThreadForm : System.Windows.Forms.Form
+    {
+        public int ReaderThread { get { return System.Threading.Thread.CurrentThread.ManagedThreadId; } }
+    }
+
     // A licensed component: it is created only with the key that the licence context holds.
     [LicenseProvider(typeof(KeyLicenseProvider))]
     public class Licensed
