@@ -73,7 +73,7 @@ namespace NationalInstruments.LabVIEW
 
         public static unsafe void FreeAssemblyList(LVAssemblyList** ppAssemblyList)
         {
-            LVAssemblyList* pList = *ppAssemblyList;
+            LVAssemblyList* pList = (ppAssemblyList == null) ? null : *ppAssemblyList;
             if (pList != null)
             {
                 for (int i = 0; i < pList->count; i++)
@@ -107,7 +107,7 @@ namespace NationalInstruments.LabVIEW
 
         public static unsafe void FreeAssemblyInfoForDisplayList(LVAssemblyInfoForDisplayList** ppAssemblyList)
         {
-            LVAssemblyInfoForDisplayList* pList = *ppAssemblyList;
+            LVAssemblyInfoForDisplayList* pList = (ppAssemblyList == null) ? null : *ppAssemblyList;
             if (pList != null)
             {
                 for (int i = 0; i < pList->count; i++)
@@ -211,7 +211,7 @@ namespace NationalInstruments.LabVIEW
 
         public static unsafe void FreeNamespaceArray(LVNamespaceInfo** ppNameSpaceArray, int numElems)
         {
-            LVNamespaceInfo* pArray = *ppNameSpaceArray;
+            LVNamespaceInfo* pArray = (ppNameSpaceArray == null) ? null : *ppNameSpaceArray;
             if (pArray != null)
             {
                 for (int i = 0; i < numElems; i++)
@@ -237,6 +237,10 @@ namespace NationalInstruments.LabVIEW
 
         public static unsafe void FreeClassInfo(LVClassInfo* pClassInfo)
         {
+            if (pClassInfo == null)
+            {
+                return;
+            }
             DNObjUtils.FreeUnicodeString(pClassInfo->pClassName);
             pClassInfo->pClassName = null;
             DNObjUtils.FreeTypeInfo(&pClassInfo->classTypeInfo);
@@ -266,6 +270,10 @@ namespace NationalInstruments.LabVIEW
 
         public static unsafe void FreeMethodList(LVMethList* pMethList)
         {
+            if (pMethList == null)
+            {
+                return;
+            }
             LVMethod** pMethods = (LVMethod**)pMethList->pMepList;
             for (int i = 0; pMethods != null && i < pMethList->iMethLStIndex; i++)
             {
@@ -323,6 +331,10 @@ namespace NationalInstruments.LabVIEW
 
         public static unsafe void FreePropertyList(LVPropList* pPropList)
         {
+            if (pPropList == null)
+            {
+                return;
+            }
             for (int i = 0; i < pPropList->count; i++)
             {
                 DNObjUtils.FreeUnicodeString(pPropList->pProps[i].pPropName);
@@ -348,6 +360,10 @@ namespace NationalInstruments.LabVIEW
 
         public static unsafe void FreeEventList(LVEventList* pEventList)
         {
+            if (pEventList == null)
+            {
+                return;
+            }
             for (int i = 0; i < pEventList->count; i++)
             {
                 DNObjUtils.FreeUnicodeString(pEventList->pEvents[i].pEventName);
