@@ -6,7 +6,6 @@
 using System;
 using System.IO;
 using System.Reflection;
-using System.Text;
 
 namespace NationalInstruments.LabVIEW
 {
@@ -59,19 +58,7 @@ namespace NationalInstruments.LabVIEW
                 {
                     text = (text.Length > 0 ? text + "\n" : "") + err.InnerException.DetailedMessage;
                 }
-                byte[] bytes = Encoding.Default.GetBytes(text);
-                nuint size = (nuint)(sizeof(int) + bytes.Length);
-                if (*errStrOut == null)
-                {
-                    *errStrOut = (LStr**)Module1.DSNewHandle(size);
-                }
-                else
-                {
-                    Module1.DSSetHandleSize(*errStrOut, size);
-                }
-                LStr* str = **errStrOut;
-                str->cnt = bytes.Length;
-                System.Runtime.InteropServices.Marshal.Copy(bytes, 0, (IntPtr)str->str, bytes.Length);
+                LVConvert.ToLStr(text, errStrOut);
             }
             return err.ErrorCode;
         }

@@ -26,10 +26,15 @@ namespace NationalInstruments.LabVIEW
         public const int kMemberField = 0x04;
         public const int kMemberStatic = 0x08;
 
-        private static unsafe LVAssemblyList* NewAssemblyList(int count)
+        // The assemblies by full name, as GetAssembly(AssemblyName, LVAssembly*) fills them.
+        private static unsafe LVAssemblyList* NewAssemblyList(IList names)
         {
             LVAssemblyList* pList = (LVAssemblyList*)DNObjUtils.Calloc((uint)sizeof(LVAssemblyList));
-            pList->pAssemblies = (LVAssembly*)DNObjUtils.Calloc((uint)(count * sizeof(LVAssembly)));
+            pList->pAssemblies = (LVAssembly*)DNObjUtils.Calloc((uint)(names.Count * sizeof(LVAssembly)));
+            for (; pList->count < names.Count; pList->count++)
+            {
+                GetAssembly((AssemblyName)names[pList->count], &pList->pAssemblies[pList->count]);
+            }
             return pList;
         }
 
@@ -52,23 +57,12 @@ namespace NationalInstruments.LabVIEW
                     }
                 }
             }
-            LVAssemblyList* pList = NewAssemblyList(names.Count);
-            for (; pList->count < names.Count; pList->count++)
-            {
-                GetAssembly((AssemblyName)names[pList->count], &pList->pAssemblies[pList->count]);
-            }
-            return pList;
+            return NewAssemblyList(names);
         }
 
         public static unsafe LVAssemblyList* GetReferencedAssemblies(Assembly assembly)
         {
-            AssemblyName[] names = assembly.GetReferencedAssemblies();
-            LVAssemblyList* pList = NewAssemblyList(names.Length);
-            for (; pList->count < names.Length; pList->count++)
-            {
-                GetAssembly(names[pList->count], &pList->pAssemblies[pList->count]);
-            }
-            return pList;
+            return NewAssemblyList(assembly.GetReferencedAssemblies());
         }
 
         public static unsafe void FreeAssemblyList(LVAssemblyList** ppAssemblyList)
@@ -155,6 +149,7 @@ namespace NationalInstruments.LabVIEW
         public static unsafe void ListNameSpaces(Assembly assembly, int flags, LVAssemblyInfo* pAsmInfo)
         {
             ArrayList namespaces = new ArrayList();
+            Hashtable byName = new Hashtable();
             foreach (Type type in assembly.GetExportedTypes())
             {
                 if (m_IsGenericTypeDefinitionInfo != null && (bool)m_IsGenericTypeDefinitionInfo.GetValue(type, null))
@@ -173,17 +168,11 @@ namespace NationalInstruments.LabVIEW
                 }
                 string nameSpace = type.Namespace ?? "";
                 MyClassInfo classInfo = new MyClassInfo(nameSpace.Length > 0 ? nameSpace + "." + name : name, classFlags);
-                NSpaceInfo nspaceInfo = null;
-                foreach (NSpaceInfo candidate in namespaces)
-                {
-                    if (candidate.NameSpace == nameSpace)
-                    {
-                        nspaceInfo = candidate;
-                    }
-                }
+                NSpaceInfo nspaceInfo = (NSpaceInfo)byName[nameSpace];
                 if (nspaceInfo == null)
                 {
-                    namespaces.Add(new NSpaceInfo(nameSpace, classInfo));
+                    byName[nameSpace] = nspaceInfo = new NSpaceInfo(nameSpace, classInfo);
+                    namespaces.Add(nspaceInfo);
                 }
                 else
                 {

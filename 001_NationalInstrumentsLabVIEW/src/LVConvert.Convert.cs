@@ -79,20 +79,29 @@ namespace NationalInstruments.LabVIEW
             return value;
         }
 
+        // The bounds of each dimension from LabVIEW's dimension sizes (all empty where dims is
+        // null), and the number of elements.
+        private static unsafe ArrayBounds[] BoundsOf(int* dims, int numDims, out int total)
+        {
+            ArrayBounds[] bounds = new ArrayBounds[numDims];
+            total = 1;
+            for (int d = 0; d < numDims; d++)
+            {
+                bounds[d] = new ArrayBounds();
+                bounds[d].numElems = (dims != null) ? dims[d] : 0;
+                bounds[d].uBound = bounds[d].numElems - 1;
+                total *= bounds[d].numElems;
+            }
+            return bounds;
+        }
+
         private unsafe System.Array ConvertToArray(byte** handle, IlvTypeDescriptor* td, System.Type type)
         {
             int numDims = td->numDims;
             int* dims = (handle != null) ? (int*)*handle : null;
-            ArrayBounds[] bounds = new ArrayBounds[numDims];
-            int[] lengths = new int[numDims];
-            int total = 1;
-            for (int d = 0; d < numDims; d++)
-            {
-                bounds[d] = new ArrayBounds();
-                bounds[d].numElems = lengths[d] = (dims != null) ? dims[d] : 0;
-                bounds[d].uBound = bounds[d].numElems - 1;
-                total *= lengths[d];
-            }
+            int total;
+            ArrayBounds[] bounds = BoundsOf(dims, numDims, out total);
+            int[] lengths = Array.ConvertAll(bounds, b => b.numElems);
             System.Type elementType = (type != null && type.IsArray) ? type.GetElementType() : NaturalType(td->elementType);
             byte* data = (byte*)(dims + numDims);
             if (numDims == 1 && total > 0 && elementType.IsPrimitive)
@@ -150,6 +159,15 @@ namespace NationalInstruments.LabVIEW
             return **slot;
         }
 
+        // Writes the text in the ANSI code page into the LStr handle in the slot.
+        public static unsafe void ToLStr(string text, void* pSlot)
+        {
+            byte[] bytes = Encoding.Default.GetBytes(text);
+            LStr* str = (LStr*)SizeHandle(pSlot, sizeof(int) + bytes.Length);
+            str->cnt = bytes.Length;
+            System.Runtime.InteropServices.Marshal.Copy(bytes, 0, (IntPtr)str->str, bytes.Length);
+        }
+
         // Writes obj at pLvData in LabVIEW's layout.
         public unsafe void ConvertToLVType(object obj, void* pLvData, IlvTypeDescriptor* td)
         {
@@ -166,14 +184,7 @@ namespace NationalInstruments.LabVIEW
                 case kTypeFS: *(float*)pLvData = Convert.ToSingle(obj); break;
                 case kTypeFD: *(double*)pLvData = Convert.ToDouble(obj); break;
                 case kTypeBoolean: *(byte*)pLvData = (byte)(Convert.ToBoolean(obj) ? 1 : 0); break;
-                case kTypeString:
-                    {
-                        byte[] bytes = Encoding.Default.GetBytes(obj.ToString());
-                        LStr* str = (LStr*)SizeHandle(pLvData, sizeof(int) + bytes.Length);
-                        str->cnt = bytes.Length;
-                        System.Runtime.InteropServices.Marshal.Copy(bytes, 0, (IntPtr)str->str, bytes.Length);
-                        break;
-                    }
+                case kTypeString: ToLStr(obj.ToString(), pLvData); break;
                 case kTypePath:
                     {
                         byte[] bytes = Encoding.Default.GetBytes(obj.ToString());
@@ -194,24 +205,15 @@ namespace NationalInstruments.LabVIEW
             int numDims = td->numDims;
             int elementSize = ElementSize(td->elementType);
             byte** handle = *(byte***)pLvData;
-            int oldTotal = 0;
-            if (handle != null)
-            {
-                oldTotal = 1;
-                for (int d = 0; d < numDims; d++)
-                {
-                    oldTotal *= ((int*)*handle)[d];
-                }
-            }
+            int oldTotal, total;
+            BoundsOf((handle != null) ? (int*)*handle : null, numDims, out oldTotal);
             int* dims = (int*)SizeHandle(pLvData, numDims * sizeof(int) + array.Length * elementSize);
             byte* data = (byte*)(dims + numDims);
-            ArrayBounds[] bounds = new ArrayBounds[numDims];
             for (int d = 0; d < numDims; d++)
             {
-                bounds[d] = new ArrayBounds();
-                bounds[d].numElems = dims[d] = array.GetLength(d);
-                bounds[d].uBound = bounds[d].numElems - 1;
+                dims[d] = array.GetLength(d);
             }
+            ArrayBounds[] bounds = BoundsOf(dims, numDims, out total);
             // element slots that the handle did not hold yet start empty
             for (int i = oldTotal * elementSize; i < array.Length * elementSize; i++)
             {
