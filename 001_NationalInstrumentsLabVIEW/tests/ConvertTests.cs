@@ -11,7 +11,7 @@ public unsafe class ConvertTests
     {
         int id = 0;
         LVAssembly* assembly = type == null ? null : LabVIEWHost.Assembly(type);
-        int status = Entry.Point<CrossDomainServer.dConvertToDNType>(Entry.Setup->p_ConvertToDNType)(data, td, assembly, type == null ? null : LabVIEWHost.Text(type.FullName), &id, errStr);
+        int status = LabVIEWHost.Entry<CrossDomainServer.dConvertToDNType>(Entry.Setup->p_ConvertToDNType)(data, td, assembly, type == null ? null : LabVIEWHost.Text(type.FullName), &id, errStr);
         value = Entry.Target(id);
         return status;
     }
@@ -26,7 +26,7 @@ public unsafe class ConvertTests
     private static void ToLabVIEW(object value, void* data, IlvTypeDescriptor* td, int freeData = 1)
     {
         int id = Entry.Id(value);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dConvertToLVType>(Entry.Setup->p_ConvertToLVType)(&id, data, td, freeData, null));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dConvertToLVType>(Entry.Setup->p_ConvertToLVType)(&id, data, td, freeData, null));
     }
 
     private static byte** ArrayHandle(int[] dims, byte[] elements)
@@ -166,7 +166,7 @@ public unsafe class ConvertTests
     {
         Sample sample = new Sample();
         int kept = Entry.Id(sample), data = 0;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dConvertToLVType>(Entry.Setup->p_ConvertToLVType)(&kept, &data, LabVIEWHost.Td(LabVIEWHost.kTypeRefnum), 0, null));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dConvertToLVType>(Entry.Setup->p_ConvertToLVType)(&kept, &data, LabVIEWHost.Td(LabVIEWHost.kTypeRefnum), 0, null));
         Assert.Same(sample, Entry.Target(kept));
         WeakReference weak = FreedAfterConversion();
         GC.Collect();
@@ -179,7 +179,7 @@ public unsafe class ConvertTests
     {
         object value = new string(new[] { '4', '2' });
         int id = Entry.Id(value), data = 0;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dConvertToLVType>(Entry.Setup->p_ConvertToLVType)(&id, &data, LabVIEWHost.Td(LabVIEWHost.kTypeIL), 1, null));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dConvertToLVType>(Entry.Setup->p_ConvertToLVType)(&id, &data, LabVIEWHost.Td(LabVIEWHost.kTypeIL), 1, null));
         Assert.Equal(42, data);
         return new WeakReference(value);
     }

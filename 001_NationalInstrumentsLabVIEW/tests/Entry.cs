@@ -8,11 +8,6 @@ public static unsafe class Entry
     public static LabVIEWHost Host { get { return LabVIEWHost.Get(); } }
     public static LVAppDomainSetup* Setup { get { return Host.Setup; } }
 
-    public static T Point<T>(void* p) where T : class
-    {
-        return LabVIEWHost.Entry<T>(p);
-    }
-
     public static string Bstr(char* p)
     {
         return Marshal.PtrToStringBSTR((IntPtr)p);

@@ -9,7 +9,7 @@ public unsafe class EventTests
 {
     private static int Register(bool register, object target, string eventName, long cookie, LStr*** errStr = null)
     {
-        return Entry.Point<CrossDomainServer.dRegisterEvent>(Entry.Setup->p_RegisterEvent)(register ? 1 : 0, LabVIEWHost.Assembly(typeof(Sample)),
+        return LabVIEWHost.Entry<CrossDomainServer.dRegisterEvent>(Entry.Setup->p_RegisterEvent)(register ? 1 : 0, LabVIEWHost.Assembly(typeof(Sample)),
             LabVIEWHost.Text(typeof(Sample).FullName), target == null ? 0 : Entry.Id(target), 3, 4, LabVIEWHost.Text(eventName),
             (void*)Entry.Host.EventEntryPoint, (void*)cookie, (void*)(cookie + 1000), errStr);
     }

@@ -29,9 +29,9 @@ public unsafe class FrameTests
     public void ClrVersionIsGivenAndReleased()
     {
         char* version = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetCLRVersion>(Entry.Setup->p_GetCLRVersion)(&version));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetCLRVersion>(Entry.Setup->p_GetCLRVersion)(&version));
         Assert.Equal(Environment.Version.ToString(), new string(version));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeCLRVersion>(Entry.Setup->p_FreeCLRVersion)(&version));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeCLRVersion>(Entry.Setup->p_FreeCLRVersion)(&version));
         Assert.True(version == null);
     }
 
@@ -49,7 +49,7 @@ public unsafe class FrameTests
 
         LVAssembly** paths = (LVAssembly**)LabVIEWHost.Alloc(sizeof(LVAssembly*));
         paths[0] = LabVIEWHost.Assembly(fullName, path);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dSetAssemblyResolvePaths>(Entry.Setup->p_SetAssemblyResolvePaths)(paths, 1));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dSetAssemblyResolvePaths>(Entry.Setup->p_SetAssemblyResolvePaths)(paths, 1));
         Assembly loaded = Assembly.Load(fullName);
         Assert.NotNull(loaded.GetType("Probe.Thing"));
         Assert.Same(typeof(CrossDomainServer).Assembly, Assembly.Load("NationalInstruments.LabVIEW, Version=9.9.9.9, Culture=neutral, PublicKeyToken=null"));
@@ -58,14 +58,14 @@ public unsafe class FrameTests
     [Fact]
     public void DiscoverAssemblyGivesNameAndPathAndTellsADifferentOne()
     {
-        var discover = Entry.Point<CrossDomainServer.dDiscoverAssembly>(Entry.Setup->p_DiscoverAssembly);
+        var discover = LabVIEWHost.Entry<CrossDomainServer.dDiscoverAssembly>(Entry.Setup->p_DiscoverAssembly);
         LVAssembly found;
         int isDifferent = -1;
         Assert.Equal(0, discover(LabVIEWHost.Assembly(typeof(Sample)), &found, &isDifferent));
         Assert.Equal(typeof(Sample).Assembly.FullName, new string(found.pAssemblyName));
         Assert.Equal(typeof(Sample).Assembly.Location, new string(found.pAssemblyPath));
         Assert.Equal(DNObjUtils.kFalse, isDifferent);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeAssembly>(Entry.Setup->p_FreeAssembly)(&found));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeAssembly>(Entry.Setup->p_FreeAssembly)(&found));
         Assert.True(found.pAssemblyName == null && found.pAssemblyPath == null);
 
         Assert.Equal(0, discover(LabVIEWHost.Assembly(typeof(Sample).Assembly.FullName, "/elsewhere/Samples.dll"), &found, &isDifferent));
@@ -76,7 +76,7 @@ public unsafe class FrameTests
     [Fact]
     public void LookupAssemblyNameReadsTheFileAndReportsAMissingOne()
     {
-        var lookup = Entry.Point<CrossDomainServer.dLookupAssemblyName>(Entry.Setup->p_LookupAssemblyName);
+        var lookup = LabVIEWHost.Entry<CrossDomainServer.dLookupAssemblyName>(Entry.Setup->p_LookupAssemblyName);
         char* bstr = null;
         LStr** errStr = null;
         Assert.Equal(0, lookup(LabVIEWHost.Text(typeof(Sample).Assembly.Location), &bstr, &errStr));
@@ -88,7 +88,7 @@ public unsafe class FrameTests
     [Fact]
     public void ClassInheritsFromFollowsAssignability()
     {
-        var inherits = Entry.Point<CrossDomainServer.dClassInheritsFrom>(Entry.Setup->p_ClassInheritsFrom);
+        var inherits = LabVIEWHost.Entry<CrossDomainServer.dClassInheritsFrom>(Entry.Setup->p_ClassInheritsFrom);
         int result = -1;
         Assert.Equal(0, inherits(LabVIEWHost.Assembly(typeof(StringBuilder)), LabVIEWHost.Text("System.Text.StringBuilder"), LabVIEWHost.Assembly(typeof(object)), LabVIEWHost.Text("System.Object"), &result));
         Assert.Equal(DNObjUtils.kTrue, result);
@@ -102,7 +102,7 @@ public unsafe class FrameTests
     {
         HICON__* icon = null;
         LStr** errStr = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetIconForType>(Entry.Setup->p_GetIconForType)(
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetIconForType>(Entry.Setup->p_GetIconForType)(
             LabVIEWHost.Assembly(typeof(IconSample)), LabVIEWHost.Text(typeof(IconSample).FullName), &icon, &errStr));
         Assert.True(icon != null);
     }
@@ -112,9 +112,9 @@ public unsafe class FrameTests
     {
         LStr** errStr = null;
         char* key = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dSetRuntimeLicenseKey>(Entry.Setup->p_SetRuntimeLicenseKey)(
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dSetRuntimeLicenseKey>(Entry.Setup->p_SetRuntimeLicenseKey)(
             LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), Entry.NewBstr("runtime key"), &errStr));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetRuntimeLicenseKey>(Entry.Setup->p_GetRuntimeLicenseKey)(
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetRuntimeLicenseKey>(Entry.Setup->p_GetRuntimeLicenseKey)(
             LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), &key, &errStr));
         Assert.Equal("runtime key", Entry.Bstr(key));
     }
@@ -125,14 +125,14 @@ public unsafe class FrameTests
         LStr** errStr = null;
         int context = 0;
         char* key = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dCreateLicenseContext>(Entry.Setup->p_CreateLicenseContext)(&context, 1, &errStr));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dCreateLicenseContext>(Entry.Setup->p_CreateLicenseContext)(&context, 1, &errStr));
         Assert.Equal(System.ComponentModel.LicenseUsageMode.Runtime, ((System.ComponentModel.LicenseContext)Entry.Target(context)).UsageMode);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dSetSavedLicenseKey>(Entry.Setup->p_SetSavedLicenseKey)(
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dSetSavedLicenseKey>(Entry.Setup->p_SetSavedLicenseKey)(
             context, LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), Entry.NewBstr("saved key"), &errStr));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetSavedLicenseKey>(Entry.Setup->p_GetSavedLicenseKey)(
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetSavedLicenseKey>(Entry.Setup->p_GetSavedLicenseKey)(
             context, LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), &key, &errStr));
         Assert.Equal("saved key", Entry.Bstr(key));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dDestroyLicenseContext>(Entry.Setup->p_DestroyLicenseContext)(context, &errStr));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dDestroyLicenseContext>(Entry.Setup->p_DestroyLicenseContext)(context, &errStr));
     }
 
     [Fact]
@@ -140,7 +140,7 @@ public unsafe class FrameTests
     {
         LStr** errStr = null;
         LVTypeInfo info;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetTypeInfoForObject>(Entry.Setup->p_GetTypeInfoForObject)(Entry.Id(Level.Low), &info, &errStr));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetTypeInfoForObject>(Entry.Setup->p_GetTypeInfoForObject)(Entry.Id(Level.Low), &info, &errStr));
         Assert.Equal(typeof(Level).FullName, Entry.Ansi(info.fullyQualifiedName));
         Assert.Equal(typeof(Level).Assembly.GetName().Name, Entry.Ansi(info.shortAsmName));
         Assert.Equal(typeof(Level).Assembly.Location, Entry.Ansi(info.fileLocation));
@@ -149,10 +149,10 @@ public unsafe class FrameTests
         Assert.Equal(2, enums->numItems);
         Assert.Equal("Low", Entry.Ansi(enums->pItems[1].name));
         Assert.Equal(-1, enums->pItems[1].value);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeLVTypeInfo>(Entry.Setup->p_FreeLVTypeInfo)(&info));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeLVTypeInfo>(Entry.Setup->p_FreeLVTypeInfo)(&info));
         Assert.True(info.fullyQualifiedName == null && info.fileLocation == null && info.enums == IntPtr.Zero);
 
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetTypeInfoForObject>(Entry.Setup->p_GetTypeInfoForObject)(Entry.Id(Colour.Blue), &info, &errStr));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetTypeInfoForObject>(Entry.Setup->p_GetTypeInfoForObject)(Entry.Id(Colour.Blue), &info, &errStr));
         Assert.Equal(DNObjUtils.kFalse, ((LVEnumInfo*)info.enums)->isSigned);
         Assert.Equal(200, ((LVEnumInfo*)info.enums)->pItems[2].value);
     }
@@ -164,15 +164,15 @@ public unsafe class FrameTests
         IUnknown* unknown = null;
         int back = 0;
         Sample sample = new Sample();
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetIUnknownForObject>(Entry.Setup->p_GetIUnknownForObject)(Entry.Id(sample), &unknown, &errStr));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetObjectForIUnknown>(Entry.Setup->p_GetObjectForIUnknown)(unknown, &back, &errStr));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetIUnknownForObject>(Entry.Setup->p_GetIUnknownForObject)(Entry.Id(sample), &unknown, &errStr));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetObjectForIUnknown>(Entry.Setup->p_GetObjectForIUnknown)(unknown, &back, &errStr));
         Assert.Same(sample, Entry.Target(back));
     }
 
     [Fact]
     public void DownCastIsCheckedAgainstTheObjectsType()
     {
-        var downCast = Entry.Point<CrossDomainServer.dIsDownCastOK>(Entry.Setup->p_IsDownCastOK);
+        var downCast = LabVIEWHost.Entry<CrossDomainServer.dIsDownCastOK>(Entry.Setup->p_IsDownCastOK);
         LStr** errStr = null;
         int isOK = -1;
         object builder = new StringBuilder();
@@ -185,7 +185,7 @@ public unsafe class FrameTests
     [Fact]
     public void CloseInstanceFreesTheObjectId()
     {
-        var close = Entry.Point<CrossDomainServer.dCloseInstance>(Entry.Setup->p_CloseInstance);
+        var close = LabVIEWHost.Entry<CrossDomainServer.dCloseInstance>(Entry.Setup->p_CloseInstance);
         WeakReference weak;
         int id = HeldObject(out weak);
         Assert.Equal(0, close(id, 0));

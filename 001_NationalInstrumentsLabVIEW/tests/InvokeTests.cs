@@ -17,7 +17,7 @@ public unsafe class InvokeTests
         int[] ids = Array.ConvertAll(args, Entry.Id);
         fixed (int* pIds = ids)
         {
-            int status = Entry.Point<CrossDomainServer.dCreateInstanceInDomain>(Entry.Setup->p_CreateInstanceInDomain)(
+            int status = LabVIEWHost.Entry<CrossDomainServer.dCreateInstanceInDomain>(Entry.Setup->p_CreateInstanceInDomain)(
                 0, LabVIEWHost.Assembly(type), LabVIEWHost.Text(type.FullName), args.Length, null, pIds, &instance, licenseContext, errStr);
             return status == 0 ? instance : -status;
         }
@@ -37,18 +37,18 @@ public unsafe class InvokeTests
         Assert.Contains("Licensed", LabVIEWHost.ReadString(errStr));
 
         int context = 0;
-        Entry.Point<CrossDomainServer.dCreateLicenseContext>(Entry.Setup->p_CreateLicenseContext)(&context, 1, null);
-        Entry.Point<CrossDomainServer.dSetSavedLicenseKey>(Entry.Setup->p_SetSavedLicenseKey)(
+        LabVIEWHost.Entry<CrossDomainServer.dCreateLicenseContext>(Entry.Setup->p_CreateLicenseContext)(&context, 1, null);
+        LabVIEWHost.Entry<CrossDomainServer.dSetSavedLicenseKey>(Entry.Setup->p_SetSavedLicenseKey)(
             context, LabVIEWHost.Assembly(typeof(Licensed)), LabVIEWHost.Text(typeof(Licensed).FullName), Entry.NewBstr("open sesame"), null);
         Assert.IsType<Licensed>(Entry.Target(Create(typeof(Licensed), context, null)));
-        Entry.Point<CrossDomainServer.dDestroyLicenseContext>(Entry.Setup->p_DestroyLicenseContext)(context, null);
+        LabVIEWHost.Entry<CrossDomainServer.dDestroyLicenseContext>(Entry.Setup->p_DestroyLicenseContext)(context, null);
     }
 
     [Fact]
     public void StructWithoutArgumentsIsItsDefault()
     {
         int instance = 0;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dCreateInstanceInDomainNew>(Entry.Setup->p_CreateInstanceInDomainNew)(
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dCreateInstanceInDomainNew>(Entry.Setup->p_CreateInstanceInDomainNew)(
             0, 0, null, &instance, 0, null, LabVIEWHost.Texts(typeof(Point).FullName, typeof(Point).Assembly.FullName, ""), null, null));
         Assert.Equal(default(Point), Entry.Target(instance));
     }
@@ -136,7 +136,7 @@ public unsafe class InvokeTests
         }
         fixed (int* pIsRead = isRead, pIsField = isField, pListCount = listCount)
         {
-            return Entry.Point<CrossDomainServer.dPropNodeSetGet>(Entry.Setup->p_PropNodeSetGet)(target == null ? 0 : Entry.Id(target), invokeType, data, pIsRead, pIsField,
+            return LabVIEWHost.Entry<CrossDomainServer.dPropNodeSetGet>(Entry.Setup->p_PropNodeSetGet)(target == null ? 0 : Entry.Id(target), invokeType, data, pIsRead, pIsField,
                 listCount.Length, pListCount, LabVIEWHost.Texts(texts.ToArray()), LabVIEWHost.Tds(tds), errStr);
         }
     }
@@ -168,7 +168,7 @@ public unsafe class InvokeTests
         texts.AddRange(LabVIEWHost.Property("Name", typeof(string)));
         IlvTypeDescriptor** tds = LabVIEWHost.Tds((IntPtr)LabVIEWHost.Td(LabVIEWHost.kTypeString));
         int write = 0, isField = 0, count = 1, isRead = 1;
-        var propertyNode = Entry.Point<CrossDomainServer.dPropNodeSetGet>(Entry.Setup->p_PropNodeSetGet);
+        var propertyNode = LabVIEWHost.Entry<CrossDomainServer.dPropNodeSetGet>(Entry.Setup->p_PropNodeSetGet);
         Assert.Equal(0, propertyNode(0, LabVIEWHost.kStatic, data, &write, &isField, 1, &count, LabVIEWHost.Texts(texts.ToArray()), tds, null));
         Assert.Equal("static name", Sample.Name);
         Assert.Equal(0, propertyNode(0, LabVIEWHost.kStatic, read, &isRead, &isField, 1, &count, LabVIEWHost.Texts(texts.ToArray()), tds, null));
@@ -202,7 +202,7 @@ public unsafe class InvokeTests
         List<string> texts = new List<string> { typeof(ThreadForm).FullName, typeof(ThreadForm).Assembly.FullName, "" };
         texts.AddRange(LabVIEWHost.Property("ReaderThread", typeof(int)));
         int isRead = 1, isField = 0, count = 1;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dPropNodeSetGet>(Entry.Setup->p_PropNodeSetGet)(Entry.Id(form), LabVIEWHost.kInstance, data, &isRead, &isField, 1, &count,
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dPropNodeSetGet>(Entry.Setup->p_PropNodeSetGet)(Entry.Id(form), LabVIEWHost.kInstance, data, &isRead, &isField, 1, &count,
             LabVIEWHost.Texts(texts.ToArray()), LabVIEWHost.Tds(Il), null));
         Assert.Equal(ui.ManagedThreadId, *(int*)data[0]);
         form.Invoke(new Action(form.Close));

@@ -22,9 +22,9 @@ public unsafe class ReflectTests
     public void GacListsTheRuntimesSharedAssemblies()
     {
         LVAssemblyList* list = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dListAssembliesInGAC>(Entry.Setup->p_ListAssembliesInGAC)(&list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListAssembliesInGAC>(Entry.Setup->p_ListAssembliesInGAC)(&list));
         Assert.Contains(typeof(System.Xml.XmlDocument).Assembly.FullName, Names(list));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeAssemblyList>(Entry.Setup->p_FreeAssemblyList)(&list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeAssemblyList>(Entry.Setup->p_FreeAssemblyList)(&list));
         Assert.True(list == null);
     }
 
@@ -32,14 +32,14 @@ public unsafe class ReflectTests
     public void LoadedAssembliesAreListedForDisplay()
     {
         LVAssemblyInfoForDisplayList* list = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dListAllLoadedAssemblies>(Entry.Setup->p_ListAllLoadedAssemblies)(&list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListAllLoadedAssemblies>(Entry.Setup->p_ListAllLoadedAssemblies)(&list));
         List<string> names = new List<string>();
         for (int i = 0; i < list->count; i++)
         {
             names.Add(new string(list->pAssemblies[i].pAssemblyName));
         }
         Assert.Contains("NationalInstruments.LabVIEW", names);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeAssemblyInfoForDisplayList>(Entry.Setup->p_FreeAssemblyInfoForDisplayList)(&list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeAssemblyInfoForDisplayList>(Entry.Setup->p_FreeAssemblyInfoForDisplayList)(&list));
         Assert.True(list == null);
     }
 
@@ -47,9 +47,9 @@ public unsafe class ReflectTests
     public void ReferencedAssembliesAreListed()
     {
         LVAssemblyList* list = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dGetReferencedAssemblies>(Entry.Setup->p_GetReferencedAssemblies)(LabVIEWHost.Assembly(typeof(Sample)), &list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dGetReferencedAssemblies>(Entry.Setup->p_GetReferencedAssemblies)(LabVIEWHost.Assembly(typeof(Sample)), &list));
         Assert.Contains(typeof(CrossDomainServer).Assembly.FullName, Names(list));
-        Entry.Point<CrossDomainServer.dFreeAssemblyList>(Entry.Setup->p_FreeAssemblyList)(&list);
+        LabVIEWHost.Entry<CrossDomainServer.dFreeAssemblyList>(Entry.Setup->p_FreeAssemblyList)(&list);
     }
 
     private static Dictionary<string, int> Classes(int flags)
@@ -57,7 +57,7 @@ public unsafe class ReflectTests
         LVAssemblyInfo info = new LVAssemblyInfo();
         info.asmName = LabVIEWHost.Text(typeof(Sample).Assembly.FullName);
         info.asmPath = LabVIEWHost.Text(typeof(Sample).Assembly.Location);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dListClassesInAssembly>(Entry.Setup->p_ListClassesInAssembly)(&info, flags));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListClassesInAssembly>(Entry.Setup->p_ListClassesInAssembly)(&info, flags));
         Dictionary<string, int> classes = new Dictionary<string, int>();
         List<string> namespaces = new List<string>();
         for (int n = 0; n < info.numNamespaces; n++)
@@ -69,7 +69,7 @@ public unsafe class ReflectTests
             }
         }
         Assert.Equal(namespaces.OrderBy(n => n, StringComparer.CurrentCulture), namespaces);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeNamespaceArray>(Entry.Setup->p_FreeNamespaceArray)(&info.pNamespaces, info.numNamespaces));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeNamespaceArray>(Entry.Setup->p_FreeNamespaceArray)(&info.pNamespaces, info.numNamespaces));
         Assert.True(info.pNamespaces == null);
         return classes;
     }
@@ -98,21 +98,22 @@ public unsafe class ReflectTests
     [Fact]
     public void ClassInfoDescribesTheTypeAndAnUnknownTypeIsAnError()
     {
-        var getClassInfo = Entry.Point<CrossDomainServer.dGetClassInfo>(Entry.Setup->p_GetClassInfo);
+        var getClassInfo = LabVIEWHost.Entry<CrossDomainServer.dGetClassInfo>(Entry.Setup->p_GetClassInfo);
         LVClassInfo info;
         Assert.Equal(0, getClassInfo(LabVIEWHost.Assembly(typeof(Point)), LabVIEWHost.Text(typeof(Point).FullName), &info));
         Assert.Equal(typeof(Point).FullName, new string(info.pClassName));
         Assert.Equal(DNReflect.kClassCreatable | DNReflect.kClassValueType, info.iClassFlags);
         Assert.Equal(typeof(Point).FullName, Entry.Ansi(info.classTypeInfo.fullyQualifiedName));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeLVClassInfo>(Entry.Setup->p_FreeLVClassInfo)(&info));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeLVClassInfo>(Entry.Setup->p_FreeLVClassInfo)(&info));
         Assert.True(info.pClassName == null && info.classTypeInfo.fullyQualifiedName == null);
         Assert.Equal(DNError.kDNTypeNotFoundErr, getClassInfo(LabVIEWHost.Assembly(typeof(Point)), LabVIEWHost.Text("LabVIEWTests.Samples.Missing"), &info));
     }
 
-    private static Dictionary<string, List<IntPtr>> Methods(Type type, bool methods)
+    private static Dictionary<string, List<IntPtr>> Methods(Type type, bool methods, out LVMethList* list)
     {
-        LVMethList* list = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dListMethodsInClass>(Entry.Setup->p_ListMethodsInClass)(LabVIEWHost.Assembly(type), LabVIEWHost.Text(type.FullName), &list, methods ? 1 : 0));
+        LVMethList* listed = null;
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListMethodsInClass>(Entry.Setup->p_ListMethodsInClass)(LabVIEWHost.Assembly(type), LabVIEWHost.Text(type.FullName), &listed, methods ? 1 : 0));
+        list = listed;
         Dictionary<string, List<IntPtr>> byName = new Dictionary<string, List<IntPtr>>();
         for (int i = 0; i < list->iMethLStIndex; i++)
         {
@@ -124,16 +125,19 @@ public unsafe class ReflectTests
             }
             byName[name].Add((IntPtr)method);
         }
-        s_lists.Add((IntPtr)list);
         return byName;
     }
 
-    private static readonly List<IntPtr> s_lists = new List<IntPtr>();
+    private static void Free(LVMethList* list)
+    {
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeLVMethList>(Entry.Setup->p_FreeLVMethList)(list));
+    }
 
     [Fact]
     public void MethodsCarryStaticFlagReturnTypeParametersAndIndexers()
     {
-        Dictionary<string, List<IntPtr>> methods = Methods(typeof(Sample), true);
+        LVMethList* list;
+        Dictionary<string, List<IntPtr>> methods = Methods(typeof(Sample), true, out list);
         LVMethod* add = (LVMethod*)methods["Add"][0];
         Assert.Equal(0, add->iMethFlags);
         Assert.Equal("System.Int32", Entry.Ansi(add->returnTypeInfo.fullyQualifiedName));
@@ -148,22 +152,21 @@ public unsafe class ReflectTests
         Assert.Contains("get_Item", methods.Keys);
         Assert.DoesNotContain("get_Value", methods.Keys);
         Assert.DoesNotContain("add_Changed", methods.Keys);
-        foreach (IntPtr list in s_lists)
-        {
-            Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeLVMethList>(Entry.Setup->p_FreeLVMethList)((LVMethList*)list));
-        }
-        s_lists.Clear();
+        Free(list);
     }
 
     [Fact]
     public void ConstructorsOfAValueTypeBeginWithItsDefault()
     {
-        Assert.Equal(2, Methods(typeof(Sample), false)["Sample"].Count);
-        LVMethod* only = (LVMethod*)Methods(typeof(Point), false)["Point"].Single();
+        LVMethList* list;
+        Assert.Equal(2, Methods(typeof(Sample), false, out list)["Sample"].Count);
+        Free(list);
+        LVMethod* only = (LVMethod*)Methods(typeof(Point), false, out list)["Point"].Single();
         Assert.Equal(0, only->numParams);
         Assert.Equal(typeof(Point).FullName, Entry.Ansi(only->returnTypeInfo.fullyQualifiedName));
+        Free(list);
         LVMethList* none = null;
-        Assert.Equal(DNError.kDNTypeNotAClassErr, Entry.Point<CrossDomainServer.dListMethodsInClass>(Entry.Setup->p_ListMethodsInClass)(
+        Assert.Equal(DNError.kDNTypeNotAClassErr, LabVIEWHost.Entry<CrossDomainServer.dListMethodsInClass>(Entry.Setup->p_ListMethodsInClass)(
             LabVIEWHost.Assembly(typeof(Point)), LabVIEWHost.Text("LabVIEWTests.Samples.Missing"), &none, 1));
         Assert.True(none == null);
     }
@@ -172,7 +175,7 @@ public unsafe class ReflectTests
     public void PropertiesWithoutIndexAndFieldsAreListed()
     {
         LVPropList* list = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dListPropsInClass>(Entry.Setup->p_ListPropsInClass)(LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), &list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListPropsInClass>(Entry.Setup->p_ListPropsInClass)(LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), &list));
         Dictionary<string, int> flags = new Dictionary<string, int>();
         for (int i = 0; i < list->count; i++)
         {
@@ -182,19 +185,19 @@ public unsafe class ReflectTests
         Assert.Equal(DNReflect.kMemberReadable | DNReflect.kMemberWritable | DNReflect.kMemberStatic, flags["Name"]);
         Assert.Equal(DNReflect.kMemberReadable | DNReflect.kMemberWritable | DNReflect.kMemberField, flags["Field"]);
         Assert.DoesNotContain("Item", flags.Keys);
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeLVPropList>(Entry.Setup->p_FreeLVPropList)(list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeLVPropList>(Entry.Setup->p_FreeLVPropList)(list));
     }
 
     [Fact]
     public void EventsAreListedWithTheirHandlerType()
     {
         LVEventList* list = null;
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dListEventsInClass>(Entry.Setup->p_ListEventsInClass)(LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), &list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListEventsInClass>(Entry.Setup->p_ListEventsInClass)(LabVIEWHost.Assembly(typeof(Sample)), LabVIEWHost.Text(typeof(Sample).FullName), &list));
         Assert.Equal(2, list->count);
         Assert.Equal("Changed", new string(list->pEvents[0].pEventName));
         Assert.Equal(0, list->pEvents[0].iEventFlags);
         Assert.Equal(DNReflect.kMemberStatic, list->pEvents[1].iEventFlags);
         Assert.Equal("System.EventHandler", Entry.Ansi(list->pEvents[0].handlerTypeInfo.fullyQualifiedName));
-        Assert.Equal(0, Entry.Point<CrossDomainServer.dFreeLVEventList>(Entry.Setup->p_FreeLVEventList)(list));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeLVEventList>(Entry.Setup->p_FreeLVEventList)(list));
     }
 }
