@@ -965,7 +965,7 @@ using System.Windows;
                     token = emptyString;
 
                     string versionString = Convert.ToString(0);
-                    DNObjUtils.ParseAssemblyName((String)new string((char*)lvAssemblyIn->pAssemblyName), ref versionString, ref shortName, ref culture, ref token);
+                    DNObjUtils.ParseAssemblyName((String)new string((char*)lvAssemblyIn->pAssemblyName), ref shortName, ref versionString, ref culture, ref token);
 
                     if (shortName == null)
                     {
@@ -981,7 +981,7 @@ using System.Windows;
                         inToken = emptyString;
 
                         // Parse the new Name
-                        DNObjUtils.ParseAssemblyName((String)asm.FullName, ref inVersion, ref inShortName, ref inCulture, ref inToken);
+                        DNObjUtils.ParseAssemblyName((String)asm.FullName, ref inShortName, ref inVersion, ref inCulture, ref inToken);
             
                         if (String.Compare(shortName, inShortName, true) != 0)
                         {
@@ -998,7 +998,7 @@ using System.Windows;
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
-                            else if ((char*)lvAssemblyIn->pAssemblyPath == null && !asm.GlobalAssemblyCache)
+                            else if ((char*)lvAssemblyIn->pAssemblyPath == null && DNObjUtils.GetAssemblyPath(asm) != null)
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
@@ -1655,11 +1655,11 @@ using System.Windows;
 						 DNConvertToDNType(LVData[ctr], tdrArr[ctr], propType, out value);
 					}
 
-					invokeType = (listCount[ctr] == 1)? invokeType : DNObjUtils.kDNNoInvoke;
+					int listInvokeType = (listCount[ctr] == 1)? invokeType : DNObjUtils.kDNNoInvoke;
 
 					if(isFieldArr[currField] != 0)
 					{
-						m_runtime.GetSetField( invokeType, invokingType, invokeObj, new string((char*)temp[0]), (isRead[ctr] != 0) ,  ref value);
+						m_runtime.GetSetField( listInvokeType, invokingType, invokeObj, new string((char*)temp[0]), (isRead[ctr] != 0) ,  ref value);
                     }
 					else
 					{
@@ -1667,7 +1667,7 @@ using System.Windows;
 								  new String((char*)temp[2]),
 								  new String((char*)temp[3]));
 						IntPtr pTd = (IntPtr)tdrArr[ctr];
-						m_runtime.InvokeProperty( invokeType, invokingType, invokeObj, new string((char*)temp[0]), propType, (isRead[ctr] != 0) ,  ref value, pTd);
+						m_runtime.InvokeProperty( listInvokeType, invokingType, invokeObj, new string((char*)temp[0]), propType, (isRead[ctr] != 0) ,  ref value, pTd);
 					}
 
 					if(isRead[ctr] != 0)

@@ -339,6 +339,10 @@ namespace NationalInstruments.LabVIEW
 		{	
 			// Uses two bytes per character plus a null terminator; a null arg gives a null
 			// pointer.
+			if (arg == null)
+			{
+				return null;
+			}
 			System.IntPtr p = System.Runtime.InteropServices.Marshal.StringToCoTaskMemUni(arg); 
 			return (char*)p.ToPointer();
 		}

@@ -286,11 +286,14 @@ namespace NationalInstruments.LabVIEW
         private static unsafe void GetPropertiesInClass(Type type, LVPropList* pPropList)
         {
             ArrayList properties = new ArrayList();
-            foreach (PropertyInfo property in type.GetProperties())
+            foreach (Type listedType in TypeAndBaseInterfaces(type))
             {
-                if (property.GetIndexParameters().Length == 0)
+                foreach (PropertyInfo property in listedType.GetProperties())
                 {
-                    properties.Add(property);
+                    if (property.GetIndexParameters().Length == 0)
+                    {
+                        properties.Add(property);
+                    }
                 }
             }
             properties.AddRange(type.GetFields());
@@ -333,9 +336,27 @@ namespace NationalInstruments.LabVIEW
             DNObjUtils.Free(pPropList);
         }
 
+        // An interface's own GetProperties and GetEvents leave out what the interfaces it extends
+        // declare; as in the method listing, those are walked too, each once.
+        private static ArrayList TypeAndBaseInterfaces(Type type)
+        {
+            ArrayList types = new ArrayList();
+            types.Add(type);
+            if (type.IsInterface)
+            {
+                GetBaseClasses(type, types);
+            }
+            return types;
+        }
+
         private static unsafe void GetEventsInClass(Type type, LVEventList* pEventList)
         {
-            EventInfo[] events = type.GetEvents();
+            ArrayList eventList = new ArrayList();
+            foreach (Type listedType in TypeAndBaseInterfaces(type))
+            {
+                eventList.AddRange(listedType.GetEvents());
+            }
+            EventInfo[] events = (EventInfo[])eventList.ToArray(typeof(EventInfo));
             pEventList->pEvents = (LVEventInfo*)DNObjUtils.Calloc((uint)(events.Length * sizeof(LVEventInfo)));
             for (; pEventList->count < events.Length; pEventList->count++)
             {

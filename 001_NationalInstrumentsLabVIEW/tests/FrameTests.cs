@@ -74,6 +74,30 @@ public unsafe class FrameTests
     }
 
     [Fact]
+    public void DiscoverAssemblyComparesShortNameCultureAndPathButNotVersion()
+    {
+        var discover = LabVIEWHost.Entry<CrossDomainServer.dDiscoverAssembly>(Entry.Setup->p_DiscoverAssembly);
+        string location = typeof(Sample).Assembly.Location, version = typeof(Sample).Assembly.GetName().Version.ToString();
+        LVAssembly found;
+        int isDifferent = -1;
+        Assert.Equal(0, discover(LabVIEWHost.Assembly("LabVIEW.Tests, Version=9.9.9.9, Culture=neutral, PublicKeyToken=null", location), &found, &isDifferent));
+        Assert.Equal(DNObjUtils.kFalse, isDifferent);
+        Assert.Equal(0, discover(LabVIEWHost.Assembly("LabVIEW.Tests, Culture=neutral", location), &found, &isDifferent));
+        Assert.Equal(DNObjUtils.kFalse, isDifferent);
+        Assert.Equal(0, discover(LabVIEWHost.Assembly("Replaced, Version=" + version + ", Culture=neutral, PublicKeyToken=null", location), &found, &isDifferent));
+        Assert.Equal(DNObjUtils.kTrue, isDifferent);
+
+        // A shared assembly and mscorlib, named without a path, have no path either.
+        foreach (Assembly shared in new[] { typeof(System.Xml.XmlDocument).Assembly, typeof(object).Assembly })
+        {
+            Assert.Equal(0, discover(LabVIEWHost.Assembly(shared.FullName, null), &found, &isDifferent));
+            Assert.Equal(shared.FullName, new string(found.pAssemblyName));
+            Assert.True(found.pAssemblyPath == null);
+            Assert.Equal(DNObjUtils.kFalse, isDifferent);
+        }
+    }
+
+    [Fact]
     public void LookupAssemblyNameReadsTheFileAndReportsAMissingOne()
     {
         var lookup = LabVIEWHost.Entry<CrossDomainServer.dLookupAssemblyName>(Entry.Setup->p_LookupAssemblyName);

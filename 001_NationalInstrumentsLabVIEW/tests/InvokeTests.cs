@@ -176,6 +176,16 @@ public unsafe class InvokeTests
     }
 
     [Fact]
+    public void StaticPropertyAfterANestedOneIsStillStatic()
+    {
+        byte** data = LabVIEWHost.Slots(2);
+        Assert.Equal(0, PropertyNode(null, LabVIEWHost.kStatic, data, new[] { 1, 1 }, new[] { 0, 0, 0 }, new[] { 2, 1 }, null,
+            LabVIEWHost.Property("Default", typeof(Sample)), LabVIEWHost.Property("Value", typeof(int)), LabVIEWHost.Property("Unit", typeof(int))));
+        Assert.Equal(3, *(int*)data[0]);
+        Assert.Equal(4, *(int*)data[1]);
+    }
+
+    [Fact]
     public void BadPropertyIsReportedWithItsArgumentNumber()
     {
         LStr** errStr = null;

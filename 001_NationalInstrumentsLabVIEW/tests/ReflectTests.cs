@@ -189,6 +189,22 @@ public unsafe class ReflectTests
     }
 
     [Fact]
+    public void InterfaceListsThePropertiesAndEventsOfTheInterfacesItExtends()
+    {
+        LVPropList* props = null;
+        LVEventList* events = null;
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListPropsInClass>(Entry.Setup->p_ListPropsInClass)(LabVIEWHost.Assembly(typeof(IDigger)), LabVIEWHost.Text(typeof(IDigger).FullName), &props));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dListEventsInClass>(Entry.Setup->p_ListEventsInClass)(LabVIEWHost.Assembly(typeof(IDigger)), LabVIEWHost.Text(typeof(IDigger).FullName), &events));
+        Assert.Equal(1, props->count);
+        Assert.Equal("Speed", new string(props->pProps[0].pPropName));
+        Assert.Equal(2, events->count);
+        Assert.Equal("Dug", new string(events->pEvents[0].pEventName));
+        Assert.Equal("Stopped", new string(events->pEvents[1].pEventName));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeLVPropList>(Entry.Setup->p_FreeLVPropList)(props));
+        Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeLVEventList>(Entry.Setup->p_FreeLVEventList)(events));
+    }
+
+    [Fact]
     public void EventsAreListedWithTheirHandlerType()
     {
         LVEventList* list = null;

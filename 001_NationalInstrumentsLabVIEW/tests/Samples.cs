@@ -20,6 +20,8 @@ namespace LabVIEWTests.Samples
 
     public abstract class Shape { }
     public interface IShape { }
+    public interface IWalker { int Speed { get; } event EventHandler Stopped; }
+    public interface IDigger : IWalker { event EventHandler Dug; }
     public class Box<T> { }
 
     public class Sample
@@ -31,6 +33,8 @@ namespace LabVIEWTests.Samples
         public static string Name { get; set; }
         public int Field;
         public Sample Next { get; set; }
+        public static Sample Default { get { return new Sample(3); } }
+        public static int Unit { get { return 4; } }
         public int this[int i] { get { return i * 2; } }
         public event EventHandler Changed;
         public static event EventHandler StaticChanged;
