@@ -723,17 +723,17 @@ using System.Windows;
             Assembly assem = GetAssembly(assemblyName, assemblyPath);
             key = assemblyName + typeName;
 
-            if (!m_Types.Contains(key))
+            if (!LookUpType(key))
             {
                 typ = assem.GetType(typeName);
                 if (typ != null)
                 {
-                    m_Types[key] = typ;
+                    AddType(typ, key);
                 }
             }
             else
             {
-                typ = (Type)m_Types[key];
+                typ = RetrieveType(key);
             }
 
             if (typ == null)
@@ -1368,6 +1368,8 @@ using System.Windows;
 					}
 
 					iconPtr = bmp.GetHicon();
+					bmp.Dispose();
+					bmpIcon.Dispose();
 				}
 				
 				*phIcon = (HICON__*)iconPtr;

@@ -120,7 +120,7 @@ namespace NationalInstruments.LabVIEW
                         pAssembly->pAssemblyVersion = DNObjUtils.ToUnicodeString(version);
                         pAssembly->pAssemblyCultureInfo = DNObjUtils.ToUnicodeString(culture);
                         pAssembly->pAssemblyPublicKey = DNObjUtils.ToUnicodeString(publicKeyToken);
-                        pAssembly->pAssemblyPath = DNObjUtils.ToUnicodeString(assembly.ImageRuntimeVersion);
+                        pAssembly->pAssemblyPath = DNObjUtils.ToUnicodeString(assembly.Location);
                         pAssembly->pAssemblyCodeBase = DNObjUtils.ToUnicodeString(assembly.CodeBase);
                     }
                     catch (Exception)

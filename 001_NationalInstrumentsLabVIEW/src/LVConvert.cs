@@ -336,7 +336,7 @@ namespace NationalInstruments.LabVIEW
 		/// Writes the base exception state first, then the three fields under the keys that the
 		/// serialization constructor reads.
 		/// </summary>
-		public void GetObjectData(ref System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context)
+		public override void GetObjectData(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context)
 		{
 			base.GetObjectData(info, context);
 

@@ -26,6 +26,16 @@ public unsafe class FrameTests
     }
 
     [Fact]
+    public void InitializeErrorCrossesTheHostsAppDomainWithItsCode()
+    {
+        AppDomainSetup domainSetup = new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(typeof(CrossDomainServer).Assembly.Location) };
+        AppDomain domain = AppDomain.CreateDomain("LabVIEW", null, domainSetup);
+        CrossDomainServer server = (CrossDomainServer)domain.CreateInstanceAndUnwrap(typeof(CrossDomainServer).Assembly.FullName, typeof(CrossDomainServer).FullName);
+        Assert.Equal(DNError.kDNBadArgErr, Assert.Throws<DNError>(() => server.Initialize(0, IntPtr.Zero)).ErrorCode);
+        AppDomain.Unload(domain);
+    }
+
+    [Fact]
     public void ClrVersionIsGivenAndReleased()
     {
         char* version = null;

@@ -39,6 +39,7 @@ public unsafe class ReflectTests
             names.Add(new string(list->pAssemblies[i].pAssemblyName));
         }
         Assert.Contains("NationalInstruments.LabVIEW", names);
+        Assert.Equal(typeof(CrossDomainServer).Assembly.Location, new string(list->pAssemblies[names.IndexOf("NationalInstruments.LabVIEW")].pAssemblyPath));
         Assert.Equal(0, LabVIEWHost.Entry<CrossDomainServer.dFreeAssemblyInfoForDisplayList>(Entry.Setup->p_FreeAssemblyInfoForDisplayList)(&list));
         Assert.True(list == null);
     }

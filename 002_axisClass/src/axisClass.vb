@@ -128,6 +128,25 @@ Public Class axisClass
         Return retValue
     End Function
 
+    Private Function getConfigCams() As List(Of configEntry) 'added cams whose MAC the licence lists
+        Dim retList As New List(Of configEntry)
+        Try
+            For Each line In File.ReadAllLines(configLocation)
+                If line.StartsWith("cam:") Then
+                    Dim fields As String() = line.Substring(4).TrimEnd(";"c).Split("|"c)
+                    If listOfAuthorizedCams.Contains(fields(1)) Then
+                        Dim cam As New configEntry
+                        cam.newEntry(configEntry.configEnum.cam, CInt(fields(0)), PhysicalAddress.Parse(fields(1)), IPAddress.Parse(fields(2)), fields(3), fields(4), CInt(fields(5)))
+                        retList.Add(cam)
+                    End If
+                End If
+            Next
+        Catch ex As Exception
+            'return the cams read so far
+        End Try
+        Return retList
+    End Function
+
     Private Function getInterfaceMask(nic As NetworkInterface) As IPAddress
         Dim uniCollection As UnicastIPAddressInformationCollection = nic.GetIPProperties.UnicastAddresses
         For Each uniItem In uniCollection
@@ -205,7 +224,7 @@ Public Class axisClass
         Dim retStr As String = ""
 
         For Each item In allCamsAnywhere(listIndex)
-            If isIpInRange(item.ip.ToString, getInterfaceIp(workingInterfaceGlobal).ToString, getInterfaceMask(workingInterfaceGlobal).ToString) Then
+            If isIpInRange(item.ip.ToString, getInterfaceIp(workingInterfaceGlobal).ToString, getInterfaceMask(workingInterfaceGlobal).ToString) And containsWithin(newCamList, item).id = -2 Then
                 unknownCamList.Add(item)
             End If
         Next
@@ -216,6 +235,7 @@ Public Class axisClass
         Dim retStr As String = ""
 
         newCamList.Clear()
+        newCamList.AddRange(getConfigCams())
         unknownCamList.Clear()
         allCamsAnywhere.Clear()
         If interfaceIsBeingSet Then
@@ -314,24 +334,20 @@ Public Class axisClass
             retStr &= "configError1:"
         End If
 
-        Return scan()
+        Return retStr & scan()
     End Function
 
     Public Function setInterface(mac As String) As String
         Dim retStr As String = "error"
         Try
-            Dim index As Integer = 0
             For Each nic In allPossibleInterfaces
-                For Each item In allCamsAnywhere.Item(index)
-                    If item.mac.ToString = PhysicalAddress.Parse(mac).ToString Then
-                        stopAllRecordings()
-                        workingInterfaceGlobal = nic
-                        writeConfig()
-                        interfaceIsBeingSet = True
-                        Return scan()
-                    End If
-                Next
-                index += 1
+                If nic.GetPhysicalAddress.ToString = PhysicalAddress.Parse(mac).ToString Then
+                    stopAllRecordings()
+                    workingInterfaceGlobal = nic
+                    writeConfig()
+                    interfaceIsBeingSet = True
+                    Return scan()
+                End If
             Next
 
             Return scan()
@@ -419,9 +435,9 @@ ret:
                         addableCam.newEntry(configEntry.configEnum.cam, id, camItem.mac, camItem.ip,
                                             "root", globalPassword, camItem.isOnline)
                     End If
-                    If Not initializePassword(addableCam) Then Return False
                     newCamList.Add(addableCam)
                     newCamList.Remove(camItem)
+                    If Not initializePassword(addableCam) Then Return False
                     writeConfig()
                     Return True
                 End If
@@ -603,7 +619,7 @@ ret:
                 While index > 11
                     subId = answer.Substring(index - 1, answer.IndexOf(",", index) - index + 1)
                     sendRequest("dynamicoverlay/dynamicoverlay", getJson("remove", {{"identity", subId}}, "1.0", "444"), getCam(camMac))
-                    index = answer.IndexOf("identity", indx + index + 3) + 12
+                    index = answer.IndexOf("identity", index + 3) + 12
                 End While
                 Return True
             Catch ex As Exception
@@ -682,14 +698,14 @@ ret:
             newCamList.Remove(cam)
             Dim newCam As New configEntry
             newCam.newEntry(configEntry.configEnum.cam, cam.id, cam.mac, cam.ip, "root", globalPassword, cam.isOnline)
-            newCamList.Add(cam)
+            newCamList.Add(newCam)
             writeConfig()
             Return True
         ElseIf answer.Contains("error") Then
             newCamList.Remove(cam)
             Dim newCam As New configEntry
             newCam.newEntry(configEntry.configEnum.cam, cam.id, cam.mac, cam.ip, Nothing, Nothing, cam.isOnline)
-            newCamList.Add(cam)
+            newCamList.Add(newCam)
             writeConfig()
             Return False
         Else
@@ -744,6 +760,8 @@ ret:
 
         ArpProcess = Process.Start(ProcessInfo)
         ArpResult = ArpProcess.StandardOutput.ReadToEnd
+        ArpProcess.WaitForExit()
+        ArpProcess.Close()
 
         If ArpResult.Contains("No ARP Entries Found.") Then Return nullMac
         Dim macSt As String = ArpResult.Substring(ArpResult.IndexOf("Type") + 6, 53)
@@ -759,8 +777,8 @@ ret:
     Private Function newCamScan(nic As NetworkInterface) As List(Of configEntry)
 
         Dim retList As New List(Of configEntry)
+        Dim senderSocket As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
         Try
-            Dim senderSocket As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
             Dim localIp As IPAddress = getInterfaceIp(nic)
 
             Dim multicastIp As IPAddress = IPAddress.Parse("239.255.255.250")
@@ -813,6 +831,7 @@ ret:
             senderSocket.Close()
             Return retList
         Catch ex As Exception
+            senderSocket.Close()
             Return retList
         End Try
 
@@ -913,15 +932,15 @@ ret:
     End Function
 
     Public Function stopAllRecordings() As Boolean
-        Dim retValue As Boolean
+        Dim retValue As Boolean = True
         For Each cam In newCamList
-            stopRecord(cam.mac.ToString)
+            If Not stopRecord(cam.mac.ToString) Then retValue = False
         Next
         Return retValue
     End Function
 
     Public Function isRecording(camMac As String) As Boolean
-        If getCam(camMac).id > 0 Then
+        If getCam(camMac).id > 0 And getCam(camMac).id < camListMax Then
             Return isRecordingList(getCam(camMac).id)
         Else
             Return False
@@ -949,6 +968,7 @@ ret:
     Public Function startRecord(camMac As String, saveDirectory As String, Optional fileTime As UInt32 = 1) As Boolean
 
         Dim camId As Integer = getCam(camMac).id
+        If camId < 0 Or camId >= camListMax Then Return False
         If fileTime = 0 Then fileTime = 1
         fileTime *= 60
         If Not saveDirectory.Substring(saveDirectory.Length - 1, 1) = "\" Then saveDirectory &= "\"

@@ -10,7 +10,7 @@ Public Class axisClassTests
 
     Private Shared Function Started(configFolder As String) As axisClass.axisClass
         Dim cams As New axisClass.axisClass()
-        Assert.Equal("0", cams.initiateClass(NewFolder(), configFolder))
+        Assert.Equal("ffmpegError1:0", cams.initiateClass(NewFolder(), configFolder))
         Return cams
     End Function
 
@@ -62,7 +62,8 @@ Public Class axisClassTests
         Assert.False(cams.factoryReset(unknownMac))
         Assert.False(cams.isRecording(unknownMac))
         Assert.True(cams.stopRecord(unknownMac))
-        Assert.False(cams.stopAllRecordings())
+        Assert.False(cams.startRecord(unknownMac, NewFolder()))
+        Assert.True(cams.stopAllRecordings())
     End Sub
 
     <Fact>
