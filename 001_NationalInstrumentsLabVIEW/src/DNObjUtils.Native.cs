@@ -18,12 +18,12 @@ namespace NationalInstruments.LabVIEW
 
         unsafe public static void* Malloc(uint size)
         {
-            return Module1.malloc(size);
+            return NativeMethods.malloc(size);
         }
 
         unsafe public static void* Calloc(uint size)
         {
-            return Module1.calloc(1, size);
+            return NativeMethods.calloc(1, size);
         }
 
         // Describes the type (a by-ref type by its element type) in ANSI strings, and an enum

@@ -300,7 +300,7 @@ namespace NationalInstruments.LabVIEW
 			// A null pointer is ignored.
 			if ((void *)0 != arg)
 			{
-				Module1.free(arg);
+				NativeMethods.free(arg);
 			} 
 		}
 

@@ -107,7 +107,7 @@ namespace NationalInstruments.LabVIEW
 
         private unsafe void ReleaseEntryPoint()
         {
-            Module1.ReleaseEntryPointForCallback((byte*)m_vepp);
+            NativeMethods.ReleaseEntryPointForCallback((byte*)m_vepp);
         }
 
         [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]

@@ -150,11 +150,11 @@ namespace NationalInstruments.LabVIEW
             byte*** slot = (byte***)pSlot;
             if (*slot == null)
             {
-                *slot = Module1.DSNewHandle((nuint)size);
+                *slot = NativeMethods.DSNewHandle((nuint)size);
             }
             else
             {
-                Module1.DSSetHandleSize(*slot, (nuint)size);
+                NativeMethods.DSSetHandleSize(*slot, (nuint)size);
             }
             return **slot;
         }
@@ -190,7 +190,7 @@ namespace NationalInstruments.LabVIEW
                         byte[] bytes = Encoding.Default.GetBytes(obj.ToString());
                         fixed (byte* text = bytes)
                         {
-                            Module1.FTextToPath(text, bytes.Length, (PathRef**)pLvData);
+                            NativeMethods.FTextToPath(text, bytes.Length, (PathRef**)pLvData);
                         }
                         break;
                     }

@@ -756,9 +756,9 @@ namespace NationalInstruments.LabVIEW
 			string str = null;
 			try
 			{
-				if ((data != null) && (0 != Module1.FIsAPath(data)))
+				if ((data != null) && (0 != NativeMethods.FIsAPath(data)))
 				{
-					handle = Module1.PathToCString(data);
+					handle = NativeMethods.PathToCString(data);
 					str = new string(*(sbyte**)handle);
 				}
 				else
@@ -770,7 +770,7 @@ namespace NationalInstruments.LabVIEW
 			{
 				if (null != handle)
 				{
-					Module1.DSDisposeHandle(handle);
+					NativeMethods.DSDisposeHandle(handle);
 				} // if
 			} // try-finally
 			return str;

@@ -6,7 +6,7 @@ using System.Runtime.InteropServices;
 
 namespace NationalInstruments.LabVIEW
 {
-    internal static unsafe class Module1
+    internal static unsafe class NativeMethods
     {
         [DllImport("MSVCRT.dll", CallingConvention = CallingConvention.Cdecl)]
         public static extern void free(void* p);
