@@ -159,11 +159,11 @@ using System.Windows;
             LVAppDomainSetup* pSetup = (LVAppDomainSetup*)setup.ToPointer();
             if (pSetup == null)
             {
-                throw new DNError( (int)DNError.kDNBadArgErr, "No setup information passed to the CrossDomainServer");
+                throw new DNError( DNError.kDNBadArgErr, "No setup information passed to the CrossDomainServer");
             }
             if (m_instance != null)
             {
-                throw new DNError( (int)DNError.kDNBadArgErr, "Attempt to reinitialize a .NET domain's CrossDomainServer");
+                throw new DNError( DNError.kDNBadArgErr, "Attempt to reinitialize a .NET domain's CrossDomainServer");
             }
             m_instance = this; // Assigning the instance
             m_appDomain = appDomain; // Store the appDomain 
@@ -632,7 +632,7 @@ using System.Windows;
             Assembly assem;
             if (assemblyName == null || assemblyPath == null)
             {
-                throw new DNError((int)DNError.kDNBadArgErr);
+                throw new DNError(DNError.kDNBadArgErr);
             }
             if (!LookUpAssembly(assemblyName))
             {
@@ -651,7 +651,7 @@ using System.Windows;
 				StringBuilder msg = new StringBuilder();
 				msg.Append( "loading the assembly from path ");
 				msg.Append( assemblyPath);
-                throw new DNError((int)DNError.kDNFileNotFoundErr, msg.ToString());
+                throw new DNError(DNError.kDNFileNotFoundErr, msg.ToString());
             }
             return assem;
         }
@@ -662,16 +662,16 @@ using System.Windows;
 			StringBuilder msg;
             if (assembly == null)
             {
-                throw new DNError((int)DNError.kDNBadArgErr);
+                throw new DNError(DNError.kDNBadArgErr);
             }
-            Assembly dotNetAssembly = GetAssembly(new string((char*)assembly->asmName),
-                                                                    new string((char*)assembly->asmPath));
+            Assembly dotNetAssembly = GetAssembly(new string(assembly->asmName),
+                                                                    new string(assembly->asmPath));
             if (dotNetAssembly == null)
 			{
 				msg = new StringBuilder();
 				msg.Append( "loading the assembly from path ");
-				msg.Append( new string((char*)assembly->asmPath));
-			    throw new DNError((int)DNError.kDNFileNotFoundErr,  msg.ToString());
+				msg.Append( new string(assembly->asmPath));
+			    throw new DNError(DNError.kDNFileNotFoundErr,  msg.ToString());
 			}
             return dotNetAssembly;
         }
@@ -681,11 +681,11 @@ using System.Windows;
         {
             if (assembly == null)
             {
-                throw new DNError((int)DNError.kDNBadArgErr);
+                throw new DNError(DNError.kDNBadArgErr);
             }
             Assembly assem;
-            string name = new string((char*)assembly->pAssemblyName);
-            string path = new string((char*)assembly->pAssemblyPath);
+            string name = new string(assembly->pAssemblyName);
+            string path = new string(assembly->pAssemblyPath);
             if (!LookUpAssembly(name))
             {
                 assem = DNObjUtils.LoadAnAssembly(name, path);
@@ -704,8 +704,8 @@ using System.Windows;
             {
 				msg = new StringBuilder();
 				msg.Append( "loading the assembly from path ");
-				msg.Append( new string((char*)assembly->pAssemblyPath));
-                throw new DNError((int)DNError.kDNFileNotFoundErr,  msg.ToString());
+				msg.Append( new string(assembly->pAssemblyPath));
+                throw new DNError(DNError.kDNFileNotFoundErr,  msg.ToString());
             }
             return assem;
         }
@@ -716,7 +716,7 @@ using System.Windows;
         {
             if (assemblyName == null || typeName == null || assemblyPath == null)
             {
-                throw new DNError((int)DNError.kDNBadArgErr);
+                throw new DNError(DNError.kDNBadArgErr);
             }
             Type typ;
             String key;
@@ -738,7 +738,7 @@ using System.Windows;
 
             if (typ == null)
             {
-                throw new DNError((int)DNError.kDNTypeNotFoundErr);
+                throw new DNError(DNError.kDNTypeNotFoundErr);
             }
             return typ;
         }
@@ -749,12 +749,12 @@ using System.Windows;
         {
             if (assembly == null || typeName == null)
             {
-                throw new DNError((int)DNError.kDNBadArgErr);
+                throw new DNError(DNError.kDNBadArgErr);
             }
             Type typ;
             String key;
             Assembly assem = GetAssembly(assembly);
-            key = new string((char*)assembly->pAssemblyName) + typeName;
+            key = new string(assembly->pAssemblyName) + typeName;
 
             if (!LookUpType(key))
             {
@@ -771,7 +771,7 @@ using System.Windows;
 
             if (typ == null)
             {
-                throw new DNError((int)DNError.kDNTypeNotFoundErr);
+                throw new DNError(DNError.kDNTypeNotFoundErr);
             }
             return typ;
         }
@@ -965,7 +965,7 @@ using System.Windows;
                     token = emptyString;
 
                     string versionString = Convert.ToString(0);
-                    DNObjUtils.ParseAssemblyName((String)new string((char*)lvAssemblyIn->pAssemblyName), ref shortName, ref versionString, ref culture, ref token);
+                    DNObjUtils.ParseAssemblyName(new string(lvAssemblyIn->pAssemblyName), ref shortName, ref versionString, ref culture, ref token);
 
                     if (shortName == null)
                     {
@@ -981,7 +981,7 @@ using System.Windows;
                         inToken = emptyString;
 
                         // Parse the new Name
-                        DNObjUtils.ParseAssemblyName((String)asm.FullName, ref inShortName, ref inVersion, ref inCulture, ref inToken);
+                        DNObjUtils.ParseAssemblyName(asm.FullName, ref inShortName, ref inVersion, ref inCulture, ref inToken);
             
                         if (String.Compare(shortName, inShortName, true) != 0)
                         {
@@ -994,15 +994,15 @@ using System.Windows;
                         else if (*pIsDifferentAssembly == DNObjUtils.kFalse)
                         {
                             // We need to compare the full path versus the assembly
-                            if ((char*)lvAssemblyIn->pAssemblyPath != null && asm.GlobalAssemblyCache)
+                            if (lvAssemblyIn->pAssemblyPath != null && asm.GlobalAssemblyCache)
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
-                            else if ((char*)lvAssemblyIn->pAssemblyPath == null && DNObjUtils.GetAssemblyPath(asm) != null)
+                            else if (lvAssemblyIn->pAssemblyPath == null && DNObjUtils.GetAssemblyPath(asm) != null)
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
-                            else if (((char*)lvAssemblyIn->pAssemblyPath != null) && string.Compare(new string( (char*)lvAssemblyIn->pAssemblyPath), DNObjUtils.GetAssemblyPath(asm), true ) != 0)
+                            else if ((lvAssemblyIn->pAssemblyPath != null) && string.Compare(new string(lvAssemblyIn->pAssemblyPath), DNObjUtils.GetAssemblyPath(asm), true ) != 0)
                             {
                                 *pIsDifferentAssembly = DNObjUtils.kTrue;
                             }
@@ -1056,7 +1056,7 @@ using System.Windows;
             {
                 if (absolutePath != null)
                 {
-                    IntPtr p = DNObjUtils.ToBSTR(AssemblyName.GetAssemblyName((string)new string( (char*)absolutePath)).FullName);
+                    IntPtr p = DNObjUtils.ToBSTR(AssemblyName.GetAssemblyName(new string(absolutePath)).FullName);
                     *pBstr = (char*)p.ToPointer();
                 }
                 else
@@ -1067,7 +1067,7 @@ using System.Windows;
             catch (FileNotFoundException f)
             {
                 err = DNError.DNErrorFromException(f);
-                opStatus = (int)DNError.kDNFileNotFoundErr;
+                opStatus = DNError.kDNFileNotFoundErr;
             }
             catch (BadImageFormatException b)
             {
@@ -1092,7 +1092,7 @@ using System.Windows;
             int opStatus = DNError.kNoError;
             try
             {
-                DNReflect.GetClassInfoForType(GetType(lvAssembly, new string((char*)typeName)), pClassInfo);
+                DNReflect.GetClassInfoForType(GetType(lvAssembly, new string(typeName)), pClassInfo);
             }
             catch (Exception e)
             {
@@ -1166,7 +1166,7 @@ using System.Windows;
 			try
 			{
 				*ppMethodList =null;
-				Type typeObj = GetType(lvAssembly, new string((char*)typeName));
+				Type typeObj = GetType(lvAssembly, new string(typeName));
 				DNReflect.ListMethodsInClass(typeObj, ppMethodList, (bLoadMeths != DNObjUtils.kFalse));
 			}
 			catch (Exception e)
@@ -1178,10 +1178,9 @@ using System.Windows;
 			{
 				if (opStatus != DNError.kNoError)
 				{
-					nint uPMethodList = (nint)(*ppMethodList);
-					if (uPMethodList != 0)
+					if (*ppMethodList != null)
 					{
-						this.DNFreeLVMethList((LVMethList*)uPMethodList);
+						this.DNFreeLVMethList(*ppMethodList);
 						*ppMethodList = null;
 					}
 				}
@@ -1218,7 +1217,7 @@ using System.Windows;
 			try
 			{
 				*ppPropList =null;
-				Type typeObj = GetType(lvAssembly, new string((char*)typeName));
+				Type typeObj = GetType(lvAssembly, new string(typeName));
 				DNReflect.ListPropsInClass(typeObj, ppPropList);
 			}
 			catch (Exception e)
@@ -1230,10 +1229,9 @@ using System.Windows;
 			{
 				if (opStatus != DNError.kNoError)
 				{
-					nint uPMethodList = (nint)(*ppPropList);
-					if (uPMethodList != 0)
+					if (*ppPropList != null)
 					{
-						this.DNFreeLVPropList((LVPropList*)uPMethodList);
+						this.DNFreeLVPropList(*ppPropList);
 						*ppPropList = null;
 					}
 				}
@@ -1270,7 +1268,7 @@ using System.Windows;
 			try
 			{
 				*ppEventList=null;
-				Type typeObj = GetType(lvAssembly, new string((char*)typeName));
+				Type typeObj = GetType(lvAssembly, new string(typeName));
 				DNReflect.ListEventsInClass(typeObj, ppEventList);
 			}
 			catch (Exception e)
@@ -1282,10 +1280,9 @@ using System.Windows;
 			{
 				if (opStatus != DNError.kNoError)
 				{
-					nint uPEventList = (nint)(*ppEventList);
-					if (uPEventList != 0)
+					if (*ppEventList != null)
 					{
-						this.DNFreeLVEventList((LVEventList*)uPEventList);
+						this.DNFreeLVEventList(*ppEventList);
 						*ppEventList = null;
 					}
 				}
@@ -1321,8 +1318,8 @@ using System.Windows;
 			int opStatus = DNError.kNoError;
 			try
 			{
-				Type childTypeObj = GetType(childAssembly, new string((char*)childTypeName));
-				Type parentTypeObj = GetType(parentAssembly, new string((char*)parentTypeName));
+				Type childTypeObj = GetType(childAssembly, new string(childTypeName));
+				Type parentTypeObj = GetType(parentAssembly, new string(parentTypeName));
 				*retval = parentTypeObj.IsAssignableFrom(childTypeObj) ?  DNObjUtils.kTrue : DNObjUtils.kFalse;
 			}
 			catch (Exception e)
@@ -1341,7 +1338,7 @@ using System.Windows;
             DNError err = null;
 			try
 			{
-				Type objType = GetType(lvAssembly, new string((char*)typeName));
+				Type objType = GetType(lvAssembly, new string(typeName));
 				Image bmpIcon = null;
 				Object[] attrArr =  objType.GetCustomAttributes(typeof(ToolboxBitmapAttribute), true);
 				if((attrArr != null) && (attrArr.Length > 0))
@@ -1400,7 +1397,7 @@ using System.Windows;
             DNError err = null;
             try
             {
-                Type classType = GetType(lvAssembly, new string((char*)typeName));
+                Type classType = GetType(lvAssembly, new string(typeName));
                 IntPtr p = DNObjUtils.ToBSTR(m_runtime.GetRuntimeLicenseKey(classType.FullName));
 				*pbstrLicenseKey = (char *)p.ToPointer(); 
             }
@@ -1431,8 +1428,8 @@ using System.Windows;
             DNError err = null;
             try
             {
-                Type classType = GetType(lvAssembly, new string((char*)typeName));
-                IntPtr p = (IntPtr)(void*)(bstrLicenseKey);
+                Type classType = GetType(lvAssembly, new string(typeName));
+                IntPtr p = (IntPtr)bstrLicenseKey;
                 string s = System.Runtime.InteropServices.Marshal.PtrToStringBSTR(p);
                 m_runtime.SetRuntimeLicenseKey(classType.FullName, s);
             }
@@ -1461,8 +1458,8 @@ using System.Windows;
             try
             {
                 String propName = new string(propertyName);
-                Type type = GetType(lvAssembly, new string((char*)typeName));
-                Type propType = GetType(lvPropTypeAssembly, new string((char*)propTypeName));
+                Type type = GetType(lvAssembly, new string(typeName));
+                Type propType = GetType(lvPropTypeAssembly, new string(propTypeName));
 
                 ObjectId id = new ObjectId(*pParam);
                 propObj = id.Target;
@@ -1501,12 +1498,12 @@ using System.Windows;
                 ObjectId id = new ObjectId(*pParam);
                 fieldObj = id.Target;
 
-                Type type = GetType(lvAssembly, new string((char*)typeName));
+                Type type = GetType(lvAssembly, new string(typeName));
 
                 ObjectId objId = new ObjectId(objectId);
                 Object obj = objId.Target;
 
-                m_runtime.GetSetField( invokeType, type, obj, new string((char*)fieldName), (getField != 0) ,  ref fieldObj);
+                m_runtime.GetSetField( invokeType, type, obj, new string(fieldName), (getField != 0) ,  ref fieldObj);
                 *pParam = new ObjectId(fieldObj).ToNative();
             }
             catch (Exception e)
@@ -1535,9 +1532,9 @@ using System.Windows;
             object invokeObj = null;
             try
             {
-                Type typeObject = GetType(new string((char*)wcharArr[0]), 
-                                          new string((char*)wcharArr[1]), 
-                                          new string((char*)wcharArr[2]));
+                Type typeObject = GetType(new string(wcharArr[0]), 
+                                          new string(wcharArr[1]), 
+                                          new string(wcharArr[2]));
 
                 ObjectId objId = new ObjectId(objectId);
                 invokeObj = objId.Target;
@@ -1559,9 +1556,9 @@ using System.Windows;
 				for (int i = 0; i < numArgs; i+=3)
 				{
 					char** pWChars = &pWCharArr[i];
-					paramTypeArray[nStoreIndex] = GetType( new String((char*)pWChars[0]),
-									     new String((char*)pWChars[1]),
-									     new String((char*)(pWCharArr[i+2])));
+					paramTypeArray[nStoreIndex] = GetType( new String(pWChars[0]),
+									     new String(pWChars[1]),
+									     new String(pWCharArr[i+2]));
 					++nStoreIndex;
 				}
                 
@@ -1581,7 +1578,7 @@ using System.Windows;
                 }
 
                 IntPtr pTd = (IntPtr)tdrArr; // This is an array of pointers to type descriptors
-                m_runtime.InvokeMethod( invokeType, typeObject, invokeObj, new string((char*)methodName),paramTypeArray, paramFlags, paramObjArray, pTd);
+                m_runtime.InvokeMethod( invokeType, typeObject, invokeObj, new string(methodName),paramTypeArray, paramFlags, paramObjArray, pTd);
 
                 // Process post invoke
                 for (int i = 0; i < numParams; i++)
@@ -1626,9 +1623,9 @@ using System.Windows;
 		    try
             {
 				char** src = &wcharArr[3];
-                Type typeObject = GetType(new string((char*)wcharArr[0]), 
-                                          new string((char*)wcharArr[1]), 
-                                          new string((char*)wcharArr[2]));
+                Type typeObject = GetType(new string(wcharArr[0]), 
+                                          new string(wcharArr[1]), 
+                                          new string(wcharArr[2]));
 
 				ObjectId objId = new ObjectId(objectId);
 
@@ -1649,9 +1646,9 @@ using System.Windows;
 
 					char** temp = &src[currStr];
 					
-					propType = GetType( new String((char*)temp[1]),
-								  new String((char*)temp[2]),
-								  new String((char*)temp[3]));
+					propType = GetType( new String(temp[1]),
+								  new String(temp[2]),
+								  new String(temp[3]));
 					if(isRead[ctr] == 0)
 					{
 						 DNConvertToDNType(LVData[ctr], tdrArr[ctr], propType, out value);
@@ -1661,15 +1658,15 @@ using System.Windows;
 
 					if(isFieldArr[currField] != 0)
 					{
-						m_runtime.GetSetField( listInvokeType, invokingType, invokeObj, new string((char*)temp[0]), (isRead[ctr] != 0) ,  ref value);
+						m_runtime.GetSetField( listInvokeType, invokingType, invokeObj, new string(temp[0]), (isRead[ctr] != 0) ,  ref value);
                     }
 					else
 					{
-						propType = GetType( new String((char*)temp[1]),
-								  new String((char*)temp[2]),
-								  new String((char*)temp[3]));
+						propType = GetType( new String(temp[1]),
+								  new String(temp[2]),
+								  new String(temp[3]));
 						IntPtr pTd = (IntPtr)tdrArr[ctr];
-						m_runtime.InvokeProperty( listInvokeType, invokingType, invokeObj, new string((char*)temp[0]), propType, (isRead[ctr] != 0) ,  ref value, pTd);
+						m_runtime.InvokeProperty( listInvokeType, invokingType, invokeObj, new string(temp[0]), propType, (isRead[ctr] != 0) ,  ref value, pTd);
 					}
 
 					if(isRead[ctr] != 0)
@@ -1714,17 +1711,17 @@ using System.Windows;
                 // Do the searching through the nested properties...
                 do
                 {
-                    Type type = GetType(new string((char*)pPropArr[-1]),
-                                        new string((char*)pPropArr[0]),
-                                        new string((char*)pPropArr[1]));
+                    Type type = GetType(new string(pPropArr[-1]),
+                                        new string(pPropArr[0]),
+                                        new string(pPropArr[1]));
                     if (isField[i] != 0)
                     {
-                        m_runtime.GetSetField( invokeType, invokingType, invokingObject, new string((char*)pPropArr[-2]), true ,  ref objectArr);
+                        m_runtime.GetSetField( invokeType, invokingType, invokingObject, new string(pPropArr[-2]), true ,  ref objectArr);
                     }
                     else
                     {
                         IntPtr pTd = (IntPtr)(*td);
-                        m_runtime.InvokeProperty( invokeType, invokingType, invokingObject, new string((char*)pPropArr[-2]), type, true ,  ref objectArr, pTd);
+                        m_runtime.InvokeProperty( invokeType, invokingType, invokingObject, new string(pPropArr[-2]), type, true ,  ref objectArr, pTd);
                     }
                     invokingObject = objectArr;
                     invokingType = type;
@@ -1755,13 +1752,13 @@ using System.Windows;
             try
             {
 
-				String eventName = new String((char*)szEventName);
-                Type type = GetType(lvAssembly, new string((char*)typeName));
+				String eventName = new String(szEventName);
+                Type type = GetType(lvAssembly, new string(typeName));
                 ObjectId objId = new ObjectId(objectId);
                 IntPtr paramData = (IntPtr)userParam;
 				IntPtr cookieIntPtr = (IntPtr)cookie;
 				IntPtr vi_ref = (IntPtr)vepp;
-                m_runtime.RegisterEvent((bReg != 0), type, objId, (int)eType, (int)eFlags, (string)eventName, vi_ref, cookieIntPtr, paramData);
+                m_runtime.RegisterEvent((bReg != 0), type, objId, (int)eType, (int)eFlags, eventName, vi_ref, cookieIntPtr, paramData);
             }
             catch (Exception e)
             {
@@ -1904,7 +1901,7 @@ using System.Windows;
                 Type type =  null;
                 if (typeName != null)
                 {
-                    type = GetType(lvAssembly, new string((char*)typeName));
+                    type = GetType(lvAssembly, new string(typeName));
                 }
                 IntPtr ptd = (IntPtr)td;
                 IntPtr pLVd = (IntPtr)pLvData;
@@ -1946,8 +1943,7 @@ using System.Windows;
             DNError err = null;
             try
             {
-                Type type =  null;
-                type = GetType(lvAssembly, new string((char*)typeName));
+                Type type = GetType(lvAssembly, new string(typeName));
                 ObjectId id = new ObjectId(objectId);
                 *isOK = (m_runtime.IsDownCastOK(id, type))? DNObjUtils.kTrue : DNObjUtils.kFalse;
 
@@ -2002,8 +1998,7 @@ using System.Windows;
             DNError err = null;
             try
             {
-                LicenseUsageMode mode = LicenseUsageMode.Runtime;
-                mode = (usageMode == 0)? LicenseUsageMode.Designtime: LicenseUsageMode.Runtime;
+                LicenseUsageMode mode = (usageMode == 0)? LicenseUsageMode.Designtime: LicenseUsageMode.Runtime;
                 LVLicenseContext lvLicenseContext = new LVLicenseContext(mode);
                 ObjectId id = new ObjectId(lvLicenseContext);
                 if (licenseContext != null)
@@ -2035,8 +2030,7 @@ using System.Windows;
             {
                 if (licenseContext != 0)
                 {
-                    ObjectId id = new ObjectId(licenseContext);
-                    ObjectId objId = id;
+                    ObjectId objId = new ObjectId(licenseContext);
                     objId.Finalize2();
                 }
             }
@@ -2065,12 +2059,11 @@ using System.Windows;
             {
                 if (licenseContext != 0 && bstrLicenseKey != null)
                 {
-                    ObjectId id = new ObjectId(licenseContext);
-                    ObjectId objId = id;
+                    ObjectId objId = new ObjectId(licenseContext);
                     LVLicenseContext obj = (LVLicenseContext)objId.Target;
                     if (obj != null)
                     {
-                        Type classType = GetType(lvAssembly, new string((char*)typeName));
+                        Type classType = GetType(lvAssembly, new string(typeName));
 						IntPtr p=DNObjUtils.ToBSTR(obj.GetSavedLicenseKey(classType.FullName));
 						*bstrLicenseKey = (char *)p.ToPointer(); 
                     }
@@ -2107,13 +2100,12 @@ using System.Windows;
             {
                 if (licenseContext != 0)
                 {
-                    ObjectId id = new ObjectId(licenseContext);
-                    ObjectId objId = id;
+                    ObjectId objId = new ObjectId(licenseContext);
                     LVLicenseContext obj = (LVLicenseContext)objId.Target;
                     if (obj != null)
                     {
-                        Type classType = GetType(lvAssembly, new string((char*)typeName));
-						IntPtr p = (IntPtr)(void*)(bstrLicenseKey);
+                        Type classType = GetType(lvAssembly, new string(typeName));
+						IntPtr p = (IntPtr)bstrLicenseKey;
 						string s = System.Runtime.InteropServices.Marshal.PtrToStringBSTR(p);                        
 						obj.SetSavedLicenseKey(classType, s);
                     }
