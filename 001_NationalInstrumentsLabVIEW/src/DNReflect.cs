@@ -206,7 +206,7 @@ namespace NationalInstruments.LabVIEW
             ArrayList classProperties;
             ArrayList listPropertyMethods = new ArrayList();
             int parentIndex;
-            bool isType = true;
+            bool canCheckGenerics = true;
 
 
             if (m_IsGenericMethodDefinitionInfo == null)
@@ -215,7 +215,7 @@ namespace NationalInstruments.LabVIEW
                 // so if this isn't a .NET 2.0 CLR, we can't check for generic methods.
                 // In this case, we docilely ignore the property and don't return anything special for generic methods.
                 // LabVIEW will not be able to call these methods, anyway.
-                isType = false;
+                canCheckGenerics = false;
             }
 
             if (bLoadMeths)
@@ -325,9 +325,9 @@ namespace NationalInstruments.LabVIEW
 
                     if (methInfo.IsPublic && !methInfo.IsConstructor &&
                        (!methInfo.IsSpecialName || IsPropertyAccessor) &&     // methInfo.IsSpecialname = true, when Property Accessor, Event Accessor Or, Operator Overloading
-                       (!isType || !IsGeneric(methInfo)))              // We do not like generics
+                       (!canCheckGenerics || !IsGeneric(methInfo)))              // We do not like generics
                     {
-                        methodFlags = (methInfo.IsStatic ? 8 : 0);
+                        methodFlags = (methInfo.IsStatic ? kMemberStatic : 0);
                         AddMethod(pMethList, methInfo.Name, methInfo.ReturnType, methInfo.GetParameters(), methodFlags);
                     }
                 } // End loadMeths
@@ -336,9 +336,9 @@ namespace NationalInstruments.LabVIEW
                     constrInfo = constrInfoArr[i];
                     if (constrInfo.IsPublic)
                     {
-                        if (!isType || !IsGeneric(constrInfo))  // We do not like generics
+                        if (!canCheckGenerics || !IsGeneric(constrInfo))  // We do not like generics
                         {
-                            methodFlags = (constrInfo.IsStatic ? 8 : 0);
+                            methodFlags = (constrInfo.IsStatic ? kMemberStatic : 0);
 
                             AddMethod(pMethList, type.Name, type, constrInfo.GetParameters(), methodFlags);
                         }

@@ -221,7 +221,7 @@ namespace NationalInstruments.LabVIEW
 	/// <summary>
 	/// Exception whose Message returns the caller's text rather than the base ".NET Exception"
 	/// text, paired with an integer ErrorCode and an optional ExceptionCarrier for the cause.
-	/// Constructors without an err argument use 1172, and those without errMsg use an empty
+	/// Constructors without an err argument use kDNUnknownErr, and those without errMsg use an empty
 	/// message.
 	/// </summary>
 	[Serializable()]
@@ -278,7 +278,7 @@ namespace NationalInstruments.LabVIEW
 		public DNError(string errMsg, System.Exception inner)
 			: base(".NET Exception")
 		{
-			this.m_err = 1172;
+			this.m_err = kDNUnknownErr;
 			this.m_message = errMsg;
 			this.m_innerException = new ExceptionCarrier(inner);
 		}
@@ -286,7 +286,7 @@ namespace NationalInstruments.LabVIEW
 		public DNError(System.Exception inner)
 			: base(".NET Exception")
 		{
-			this.m_err = 1172;
+			this.m_err = kDNUnknownErr;
 			this.m_message = "";
 			this.m_innerException = new ExceptionCarrier(inner);
 		}
@@ -294,7 +294,7 @@ namespace NationalInstruments.LabVIEW
 		public DNError()
 			: base(".NET Exception")
 		{
-			this.m_err = 1172;
+			this.m_err = kDNUnknownErr;
 			this.m_message = "";
 			this.m_innerException = null;
 		}
