@@ -29,24 +29,24 @@ namespace NationalInstruments.LabVIEW
         }
         public int CompareTo(object obj)
         { 
-            MyClassInfo m_ClassInfo = obj as MyClassInfo;
-            if (m_ClassInfo == null)
+            MyClassInfo other = obj as MyClassInfo;
+            if (other == null)
             {
                 throw new ArgumentException();
             }
-            return m_name.CompareTo(m_ClassInfo.m_name);
+            return m_name.CompareTo(other.m_name);
         }
         [return: MarshalAs(UnmanagedType.U1)]
         public sealed override bool Equals(object obj)
         { 
-            MyClassInfo m_classInfo = obj as MyClassInfo;
-            if (m_classInfo == null)
+            MyClassInfo other = obj as MyClassInfo;
+            if (other == null)
             {
                 return false;
             }
             else
 	        {
-                return (m_name.CompareTo(m_classInfo.m_name) == 0 ? true : false);
+                return (m_name.CompareTo(other.m_name) == 0);
 	        }
         }
         // string data member contains full name of type

@@ -38,25 +38,25 @@ namespace NationalInstruments.LabVIEW
 
         public int CompareTo(object obj)
         { 
-            NSpaceInfo m_nspaceInfo = obj as NSpaceInfo;
-            if (m_nspaceInfo == null)
+            NSpaceInfo other = obj as NSpaceInfo;
+            if (other == null)
             {
                 throw new ArgumentException();
             }
-            return m_namespace.CompareTo(m_nspaceInfo.m_namespace);
+            return m_namespace.CompareTo(other.m_namespace);
         }
 
         [return: MarshalAs(UnmanagedType.U1)]
         public sealed override bool Equals(object obj)
         {
-            NSpaceInfo m_nspaceInfo = obj as NSpaceInfo;
-            if (m_nspaceInfo == null)
+            NSpaceInfo other = obj as NSpaceInfo;
+            if (other == null)
             {
                 return false;
             }
             else
             {
-                return (m_namespace.CompareTo(m_nspaceInfo.m_namespace) == 0 ? true : false);
+                return (m_namespace.CompareTo(other.m_namespace) == 0);
             }
     
         }
