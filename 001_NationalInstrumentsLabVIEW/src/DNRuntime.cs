@@ -85,10 +85,6 @@ namespace NationalInstruments.LabVIEW
             object[] routineParameters = null;
             object objectProperty = null;
 
-            property = null;
-            control = null;
-            routineParameters = null;
-            objectProperty = null;
             try
             {
                 IlvTypeDescriptor* pTd = (IlvTypeDescriptor*)tdParam.ToPointer();
@@ -170,7 +166,7 @@ namespace NationalInstruments.LabVIEW
                         {
                             if (ShouldAddToSyncInvokeTable(pTd))
                             {
-                                m_syncInvokeTable.AddControl((object)objectProperty, control);
+                                m_syncInvokeTable.AddControl(objectProperty, control);
                             }
                         }
                     }
@@ -242,8 +238,7 @@ namespace NationalInstruments.LabVIEW
                     if (getField)
                     {
                         bindFlags |= BindingFlags.GetField;
-                        object t = type.InvokeMember(fieldName, bindFlags, null, null, null);
-                        pParameter = t;
+                        pParameter = type.InvokeMember(fieldName, bindFlags, null, null, null);
                     }
                     else
                     {
@@ -288,8 +283,6 @@ namespace NationalInstruments.LabVIEW
             Type tempType = null;
             object obj = null;
 
-            tempType = null;
-
             LVTypeInfo* typeInfo = (LVTypeInfo*)pTypeInfo.ToPointer();
 
             obj = objectId.Target;
@@ -309,9 +302,7 @@ namespace NationalInstruments.LabVIEW
 
         public IntPtr GetIUnknownForObject(ObjectId objectId)
         {
-            object tempObject = null;
-
-            tempObject = objectId.Target;
+            object tempObject = objectId.Target;
             IntPtr iunknown = Marshal.GetIUnknownForObject(tempObject);
 
             return iunknown;
@@ -319,9 +310,7 @@ namespace NationalInstruments.LabVIEW
 
         public ObjectId GetObjectForIUnknown(IntPtr pIUnknown)
         {
-            object obj = null;
-
-            obj = Marshal.GetObjectForIUnknown(pIUnknown);
+            object obj = Marshal.GetObjectForIUnknown(pIUnknown);
 
             ObjectId objectId = new ObjectId(obj);
 
@@ -354,8 +343,7 @@ namespace NationalInstruments.LabVIEW
         public bool IsDownCastOK(ObjectId objectId, Type type)
         {
             bool downCast;
-            object obj = null;
-            obj = objectId.Target;
+            object obj = objectId.Target;
 
             if (type.IsInstanceOfType(obj))
             {
@@ -374,9 +362,6 @@ namespace NationalInstruments.LabVIEW
             Type returnType = null;
             Assembly assembly = null;
             object obj = null;
-
-            assembly = null;
-            returnType = null;
 
             if (objectId.IsNonNull)
             {
