@@ -222,50 +222,50 @@ namespace NationalInstruments.LabVIEW
 				h = (nint)pTypeInfo->fullyQualifiedName;
 				if (h != 0)
 				{
-					Marshal.FreeCoTaskMem((System.IntPtr)h);
-					pTypeInfo->fullyQualifiedName = (sbyte *)0;
+					Marshal.FreeCoTaskMem(h);
+					pTypeInfo->fullyQualifiedName = null;
 				}
 				
 				h = (nint)pTypeInfo->shortAsmName;
 				if (h != 0)
 				{
-					Marshal.FreeCoTaskMem((System.IntPtr)h);
-					pTypeInfo->shortAsmName = (sbyte *)0;
+					Marshal.FreeCoTaskMem(h);
+					pTypeInfo->shortAsmName = null;
 				}
 
 				h = (nint)pTypeInfo->version;
 				if (h != 0)
 				{
-					Marshal.FreeCoTaskMem((System.IntPtr)h);
-					pTypeInfo->version = (sbyte *)0;
+					Marshal.FreeCoTaskMem(h);
+					pTypeInfo->version = null;
 				}
 
 				h = (nint)pTypeInfo->publicKeyToken;
 				if (h != 0)
 				{
-					Marshal.FreeCoTaskMem((System.IntPtr)h);
-					pTypeInfo->publicKeyToken = (sbyte *)0;
+					Marshal.FreeCoTaskMem(h);
+					pTypeInfo->publicKeyToken = null;
 				}
 
 				h = (nint)pTypeInfo->culture;
 				if (h != 0)                                  
 				{
-					Marshal.FreeCoTaskMem((System.IntPtr)h);
-					pTypeInfo->culture = (sbyte *)0;
+					Marshal.FreeCoTaskMem(h);
+					pTypeInfo->culture = null;
 				}
 
 				h = (nint)pTypeInfo->fileLocation;
 				if (h != 0)
 				{
-					Marshal.FreeCoTaskMem((System.IntPtr)h);
-					pTypeInfo->fileLocation = (sbyte *)0;
+					Marshal.FreeCoTaskMem(h);
+					pTypeInfo->fileLocation = null;
 				}
 
-				h = (nint)pTypeInfo->enums;
+				h = pTypeInfo->enums;
 				if (h != 0)
 				{
 					FreeLVEnumInfo(h);
-					pTypeInfo->enums = (IntPtr)0;
+					pTypeInfo->enums = IntPtr.Zero;
 				}
 			}
 		}
@@ -298,7 +298,7 @@ namespace NationalInstruments.LabVIEW
 		unsafe public static void Free( void *arg)
 		{
 			// A null pointer is ignored.
-			if ((void *)0 != arg)
+			if (null != arg)
 			{
 				NativeMethods.free(arg);
 			} 
