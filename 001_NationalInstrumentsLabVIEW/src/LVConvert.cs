@@ -106,8 +106,7 @@ namespace NationalInstruments.LabVIEW
 				{
 					sb.Append("\n");
 					sb.Append("\tInner Exception: ");
-					ExceptionCarrier ecInnerMessage = m_innerException;
-					sb.Append(ecInnerMessage.DetailedMessage);
+					sb.Append(m_innerException.DetailedMessage);
 				}
 				return sb.ToString();
 			}
@@ -200,8 +199,7 @@ namespace NationalInstruments.LabVIEW
 			if (m_innerException != null)
 			{
 				sb.Append("\tInner Exception: ");
-				ExceptionCarrier ecInnerMessage = m_innerException;
-				sb.Append(ecInnerMessage.ToString());
+				sb.Append(m_innerException.ToString());
 			}
 			return sb.ToString();
 		}
@@ -404,8 +402,7 @@ namespace NationalInstruments.LabVIEW
 			if (null != obj)
 			{
 				System.Runtime.InteropServices.GCHandle gch = System.Runtime.InteropServices.GCHandle.Alloc(obj);
-				System.IntPtr ptr = System.Runtime.InteropServices.GCHandle.ToIntPtr(gch);
-				m_ref = ptr;
+				m_ref = System.Runtime.InteropServices.GCHandle.ToIntPtr(gch);
 			}
 		}
 
@@ -419,8 +416,7 @@ namespace NationalInstruments.LabVIEW
 		/// </summary>
 		public ObjectId(int reference)
 		{
-			System.IntPtr ptr = new System.IntPtr(reference);
-			m_ref = ptr;
+			m_ref = new System.IntPtr(reference);
 		}
 
 		/// <summary>
@@ -430,7 +426,7 @@ namespace NationalInstruments.LabVIEW
 		/// </summary>
 		public void Finalize2()
 		{
-			if (m_ref != (IntPtr)0)
+			if (m_ref != IntPtr.Zero)
 			{
 				System.Runtime.InteropServices.GCHandle gch = System.Runtime.InteropServices.GCHandle.FromIntPtr(m_ref);
 				try
@@ -442,8 +438,7 @@ namespace NationalInstruments.LabVIEW
 					StringBuilder sb = new StringBuilder();
 					sb.AppendFormat("DISPOSE handle: 0x{0} ", Convert.ToString(m_ref.ToInt32()));
 					sb.AppendFormat(" in domain [{0}] and thread {1}", AppDomain.CurrentDomain.FriendlyName, Convert.ToString(AppDomain.GetCurrentThreadId()));
-					System.Exception e2 = new Exception(sb.ToString(), e);
-					throw e2;
+					throw new Exception(sb.ToString(), e);
 				}
 			}
 		}
@@ -470,13 +465,13 @@ namespace NationalInstruments.LabVIEW
 		public bool IsNull
 		{
 			[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-			get { return m_ref == (IntPtr)0; }
+			get { return m_ref == IntPtr.Zero; }
 		}
 
 		public bool IsNonNull
 		{
 			[return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
-			get { return m_ref != (IntPtr)0; }
+			get { return m_ref != IntPtr.Zero; }
 		}
 
 		/// <summary>
