@@ -2031,7 +2031,7 @@ using System.Windows;
                 if (licenseContext != 0)
                 {
                     ObjectId objId = new ObjectId(licenseContext);
-                    objId.Finalize2();
+                    objId.Free();
                 }
             }
             catch (Exception e)

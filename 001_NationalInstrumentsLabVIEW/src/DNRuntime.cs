@@ -59,7 +59,7 @@ namespace NationalInstruments.LabVIEW
             {
                 m_syncInvokeTable.RemoveControl(objectId.Target);
             }
-            objectId.Finalize2();
+            objectId.Free();
         }
 
         public object GetInstance(ObjectId objectId)

@@ -241,7 +241,7 @@ namespace NationalInstruments.LabVIEW
             }
             if (freeData != 0)
             {
-                pDNDataObject->Finalize2();
+                pDNDataObject->Free();
             }
         }
     }

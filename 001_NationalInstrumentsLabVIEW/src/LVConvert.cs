@@ -3,7 +3,7 @@
  * exception and its whole inner chain into plain strings. DNError pairs such a carrier with an
  * integer error code and a message, so a failure can be reported as a code plus text. ObjectId
  * turns any managed object into a pointer-sized GCHandle value that native code can hold, and
- * turns it back through Target; each handle lives until Finalize2 frees it. LVConvert wraps
+ * turns it back through Target; each handle lives until Free frees it. LVConvert wraps
  * converted objects in ObjectIds, copies one-dimensional primitive arrays between native memory
  * and CLR arrays with Marshal.Copy, and steps through multidimensional indices with IncIndices.
  */
@@ -391,7 +391,7 @@ namespace NationalInstruments.LabVIEW
 		public static ObjectId Zero = new ObjectId(IntPtr.Zero);
 
 		/// <summary>
-		/// Allocates a normal GCHandle, which keeps obj alive until Finalize2 frees it. Each call
+		/// Allocates a normal GCHandle, which keeps obj alive until Free frees it. Each call
 		/// makes a new handle, so two ObjectIds made for the same object compare unequal. A null
 		/// obj yields the zero handle without allocating anything.
 		/// </summary>
@@ -424,7 +424,7 @@ namespace NationalInstruments.LabVIEW
 		/// exactly one copy must call this, and only once. A zero handle is ignored. A failure is
 		/// rethrown with the handle, the domain name and the thread id attached.
 		/// </summary>
-		public void Finalize2()
+		public void Free()
 		{
 			if (m_ref != IntPtr.Zero)
 			{
@@ -567,7 +567,7 @@ namespace NationalInstruments.LabVIEW
 
 		/// <summary>
 		/// Converts native data to an object and wraps it in a new GCHandle-backed ObjectId, which
-		/// the receiver must later release with Finalize2. A null data pointer, or a conversion
+		/// the receiver must later release with Free. A null data pointer, or a conversion
 		/// that returns null, gives the zero ObjectId.
 		/// </summary>
 		public unsafe NationalInstruments.LabVIEW.ObjectId ConvertToDNType(void *pLvData, IlvTypeDescriptor* td, System.Type type)
