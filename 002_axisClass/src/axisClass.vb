@@ -687,8 +687,8 @@ ret:
     End Function
 
     Public Function initializePass(mac As String) As Boolean
-        Dim as1 As String = sendRequest("pwdgrp", "?action=add&user=root&pwd=" & globalPassword & "&grp=root&sgrp=admin:operator:viewer:ptz", getCam(mac), "GET")
-        Return as1.Contains("Created account root.")
+        Dim answer As String = sendRequest("pwdgrp", "?action=add&user=root&pwd=" & globalPassword & "&grp=root&sgrp=admin:operator:viewer:ptz", getCam(mac), "GET")
+        Return answer.Contains("Created account root.")
     End Function
 
     Private Function initializePassword(cam As configEntry) As Boolean
