@@ -2143,9 +2143,9 @@ using System.Windows;
             ipcServerProperties.Add("name", "NationalInstruments_LabVIEW_Server_IpcChannel_channelName" + "@" + closePortNumber);
             // Only the account this process runs under may connect to the pipe
             ipcServerProperties.Add("authorizedGroup", WindowsIdentity.GetCurrent().Name);
-            IpcChannel cc = new IpcChannel(ipcServerProperties, clientSinkProvider , serverSinkProvider );
-            m_channel = cc;
-            ChannelServices.RegisterChannel(cc, false);
+            IpcChannel channel = new IpcChannel(ipcServerProperties, clientSinkProvider , serverSinkProvider );
+            m_channel = channel;
+            ChannelServices.RegisterChannel(channel, false);
         }
         //CAR 202918 - Making this unsafe probably will remove a related AccessViolationException
         private unsafe IntPtr GetFunctionPointerForDelegate(Delegate d)
